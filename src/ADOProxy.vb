@@ -1,0 +1,357 @@
+Option Compare Text
+
+Imports Mellaria.SAF.ServFunctions
+Imports Mellaria.SAF.SAFTypeLibNET
+
+Partial Friend Class ADOProxy
+
+	Public Event Advance As AdvanceEventHandler
+
+	' PROPERTY: OBJECT - Описание объекта, замещаемого прокси-объектом
+	Private me_SAFObject As ISAFObject
+	Private me_SAFType As String
+	Private me_InLink As String
+
+	Public Master As Boolean
+	Public DocMaster As Boolean
+	Public ParentID As Integer
+
+	Public ADOSetID As Integer
+
+	Public ParentName As String ' Имя родительского проксей (так, на всякий случай)
+
+	Private mImportedSAFTreeIDs As String '! Дополнение к другим обьектам.
+	Private ImportedFromXML As Boolean
+
+	' Коллекция полей по имени, элемент - расположение физическое (объект + имя поля)
+	Private me_ADOFields As HashSet(Of String)
+	' Набор данных, используемый для передачи значений импортируемых данных
+	Private me_ADOSet As ADODB.Recordset ' Источник - используется основное соединение
+	Private me_Rescan As Boolean ' Необходим пересчет 
+	Private me_Scanned As Boolean '! Пересчет уже сделан.
+	Private inAction As Boolean
+
+
+	Private me_StateStack As Stack(Of Object())
+	Private mCancelImport As Boolean
+
+	Public Property SAFType() As String
+		Get
+			SAFType = me_SAFType
+		End Get
+		Set(ByVal Value As String)
+			me_SAFType = Value
+		End Set
+	End Property
+
+	Public Property InLink() As String
+		Get
+			InLink = me_InLink
+		End Get
+		Set(ByVal Value As String)
+			me_InLink = Value
+		End Set
+	End Property
+
+	Public ReadOnly Property NeedRescan() As Boolean
+		Get
+			NeedRescan = me_Rescan
+		End Get
+	End Property
+	''' <summary>
+	''' Only clears the flag. The return value is always the default.
+	''' </summary>
+	Public Function Rescan() As ADOProxyErrors
+		me_Rescan = False
+	End Function
+	''' <summary>
+	''' Returns False when SAFObject is Nothing or on error. The first proxy registered for a type
+	''' stays in g_ADOProxies. An existing recordset is kept.
+	''' </summary>
+	Private Function SetSAFObject(ByVal SAFObject As ISAFObject) As Boolean
+		On Error GoTo err_
+		'- Привязка к объекту
+		'1
+		me_SAFObject = SAFObject
+		'2
+		If me_SAFObject Is Nothing Then
+			'3
+			me_SAFType = ""
+			'4
+		Else
+			'5
+			me_SAFType = me_SAFObject.SAFType
+			'6
+			If Not g_ADOProxies.ContainsKey(me_SAFType) Then
+				'7
+				g_ADOProxies.Add(me_SAFType, Me)
+				'8
+			End If
+			'9
+			If me_ADOSet Is Nothing Then
+				'10
+				me_ADOSet = ADOFabricate()
+				'11
+				me_ADOFields = Nothing
+				'12
+			End If
+			'13
+			SetSAFObject = True
+			'14
+		End If
+err_:
+	End Function
+	Public Function XMLSave(ByVal PathName As String, Optional ByVal FileName As String = "") As ADOProxyErrors
+		Dim TableName As String
+		'1
+		If FileName = "" Then
+			'2
+			TableName = me_SAFType & ".xml"
+			'3
+		Else
+			'4
+			TableName = FileName
+			'5
+		End If
+		'6
+		Dim TableType As String = me_SAFType
+		'7
+		If g_ReverseDocExport OrElse g_ReverseITExport Then
+			'8
+			Select Case TableType
+				' These edits change the recordset itself, so it stays reversed after the save.
+				Case "GDocument", "SDInvoice", "PDInvoice", "SDConsignmD", "PDReceiptD"
+					'9
+					With me_ADOSet
+						'10
+						.MoveFirst()
+						Do Until .EOF
+							'12
+							.Fields("DocName").Value = ""
+
+							'13
+							.Fields("RefType").Value = ReverseField(Convert.ToString(.Fields("RefType").Value))
+
+							' For an IT reverse export of consignments, the department and the
+							' store are swapped.
+							If g_ReverseITExport AndAlso TableType = "SDConsignmD" Then
+								Dim v = .Fields("DXCGRDepartment").Value
+								.Fields("DXCGRDepartment").Value = .Fields("DXCDRStore").Value
+								.Fields("DXCDRStore").Value = v
+							End If
+
+							' Both DXCPartner and DXCGRCompany take the value of DXCOwner, so they
+							' must be set before DXCOwner is cleared. GDocument and IT exports
+							' skip this step.
+							If Not g_ReverseITExport AndAlso TableType <> "GDocument" Then
+								.Fields("DXCPartner").Value = .Fields("DXCOwner").Value
+								.Fields("DXCGRCompany").Value = .Fields("DXCOwner").Value
+								.Fields("DXCOwner").Value = ""
+								.Fields("DXCEREmployee").Value = ""
+							End If
+
+							.Update()
+
+							'26
+							.MoveNext()
+						Loop
+					End With
+				Case "DDStoreDRow"
+					'30
+					With me_ADOSet
+						'31
+						.MoveFirst()
+						Do Until .EOF
+							'33
+							If g_ReverseITExport Then
+								' Rotates the three stores: the department moves into receiver,
+								' the sender moves into department, and the sender becomes null.
+								' Changing this order would lose a value.
+								.Fields("DXCReceiverStore").Value = .Fields("DXCGRDepartment").Value
+								.Fields("DXCGRDepartment").Value = .Fields("DXCSenderStore").Value
+								.Fields("DXCSenderStore").Value = System.DBNull.Value
+							Else
+
+								' Plain swap of sender and receiver for a non-IT reverse export.
+								' The temporary v holds the receiver while it is overwritten.
+								Dim v = .Fields("DXCReceiverStore").Value
+								.Fields("DXCReceiverStore").Value = .Fields("DXCSenderStore").Value
+								.Fields("DXCSenderStore").Value = v
+							End If
+
+
+							'42
+							.Update()
+							'43
+							.MoveNext()
+						Loop
+					End With
+			End Select
+			'47
+			TableName = Replace(TableName, TableType, ReverseField(TableType))
+			'48
+			TableType = ReverseField(TableType)
+			'49
+		End If
+		'50
+		If Right(PathName, 1) <> "\" Then
+			'51
+			TableName = PathName & "\" & TableName
+			'52
+		Else
+			'53
+			TableName = PathName & TableName
+			'54
+		End If
+		' Errors from here on are ignored, so RegisterTable is still called even if the save
+		' fails.
+		On Error Resume Next
+		'55
+		me_ADOSet.Save(TableName, ADODB.PersistFormatEnum.adPersistXML)
+		'56
+		g_ADOMaster.RegisterTable(TableType, me_ADOSet.RecordCount, TableName, Master, DocMaster)
+	End Function
+
+	Public Function SaveToFile(ByVal FileName As String, ByVal FieldName As String, Optional ByVal WriteMode As SAFServFunctions.ReadMode = 0) As ADOProxyErrors
+		'1
+		SaveToFile = ADOProxyErrors.apeNoError
+
+		On Error GoTo err_
+		' Fails only when both arguments are empty. If just one is empty, it goes on to Bin2File.
+		If FileName = "" AndAlso FieldName = "" Then GoTo err_
+		'5
+		SAFServFunctions.Bin2File(FileName, me_SAFObject.Field(FieldName), WriteMode)
+		'6
+		SaveToFile = ADOProxyErrors.apeNoError
+		Exit Function
+err_:
+		'8
+		On Error Resume Next
+		SaveToFile = ADOProxyErrors.apeError
+	End Function
+
+	Public Function XMLLoad(ByVal FileName As String) As ADOProxyErrors
+		On Error GoTo err_
+		'1
+		XMLLoad = ADOProxyErrors.apeNoError
+		'2
+		me_ADOSet = New ADODB.Recordset()
+		'3
+		me_ADOSet.Open(FileName, g_ADOConn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdFile)
+		'4
+		me_ADOFields = Nothing
+
+		If DocRecord(me_SAFType) Then
+			' Setting the ADO Optimize property builds an index on the key field that later
+			' lookups use: DocGUID for documents, DXCode for registers.
+			me_ADOSet.Fields("DocGUID").Properties("Optimize").Value = True
+		ElseIf SAFServFunctions.isRegister(g_SAFServer.SAFConnect, Nothing, me_SAFType) Then
+			me_ADOSet.Fields("DXCode").Properties("Optimize").Value = True
+		End If
+
+		ImportedFromXML = True
+		'11
+		Exit Function
+' On any load error the recordset is dropped and the file name is added to g_ImpMessages, while
+' the function still returns apeNoError.
+err_:
+		'12
+		me_ADOSet = Nothing
+		'13
+		me_ADOFields = Nothing
+		g_ImpMessages = g_ImpMessages & vbCrLf & g_SAFServer.Translate("Err_XMLFileOpen", CType(2, SAFLanguageEnum), CType(1, SAFLanguageEnum)) & vbCrLf & vbTab & " - " & FileName & vbCrLf
+	End Function
+	Public Function RecCount() As Integer
+		' Количество записей в проксируемом наборе
+		On Error Resume Next
+		'1
+		If Not me_ADOSet Is Nothing Then
+			'2
+			RecCount = me_ADOSet.RecordCount
+			'3
+		End If
+	End Function
+
+	'! На вход SAFMedia
+	Public Function ExportRSet(ByRef SAFObject As ISAFObject, Optional ByVal BackLink As String = "", Optional ByVal BackID As Object = Nothing, Optional ByVal LastTable As String = "", Optional ByVal Mode As String = "") As ADOProxyErrors
+		Dim SAF_BackID As Object
+
+		SAF_BackID = BackID
+		'2
+		SAFObject.FirstRec()
+
+		'3
+		If SAFObject.EOF Then
+			'4
+			ExportRSet = ADOProxyErrors.apeNoError
+			'5
+			Exit Function
+		End If
+
+		'7
+		If Not PushState() Then
+			'8
+			ExportRSet = ADOProxyErrors.apeNeedRescan
+			'9
+			Exit Function
+		End If
+
+		'11
+		ExportRSet = ADOProxyErrors.apeNoError
+
+		On Error GoTo err_
+
+		'12
+		If Not SetSAFObject(SAFObject) Then
+			'13
+			GoTo err_
+		Else
+			'15
+			With me_SAFObject
+				'16
+				If (.SAFType <> LastTable) OrElse (BackLink = "IDFIRST") OrElse (BackLink = "DXCSAFTree") Then
+					'17
+					.FirstRec()
+					Do Until .EOF
+						' Только для обратного импорта
+						If .SAFType = "SAFTree" AndAlso BackLink = "DXCSAFTree" Then
+							ExportRSet = ExportRecord(BackLink, SAF_BackID, LastTable, Mode)
+						Else
+							ExportRSet = ExportRecord("", Nothing, LastTable, Mode)
+						End If
+
+						' The function returns the result of the last record, so a rescan request
+						' is kept in me_Rescan rather than in the return value.
+						Select Case ExportRSet
+							Case ADOProxyErrors.apeError
+								Exit Do
+								'26
+							Case ADOProxyErrors.apeNeedRescan
+								me_Rescan = True
+								'27
+							Case ADOProxyErrors.apeUserAbort
+								Exit Function
+								' К несчастью, пришлось поступиться №156
+							Case ADOProxyErrors.apeNoError
+								'Pass
+						End Select
+						'29
+						.NextRec()
+					Loop
+				End If
+				'31
+			End With
+			'33
+			If Not PopState() Then
+				'34
+				ExportRSet = ADOProxyErrors.apeError
+				'35
+			End If
+		End If
+		Exit Function
+err_:
+		' Restores the pushed state before reporting the error.
+		PopState()
+		ExportRSet = ADOProxyErrors.apeError
+	End Function
+End Class
