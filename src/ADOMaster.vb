@@ -68,7 +68,9 @@ Friend Class ADOMaster
 
         Exit Function
 L0:
-
+        ' The half-filled row is dropped, so a later AddNew or Save cannot commit it.
+        On Error Resume Next
+        me_ADOSet.CancelUpdate()
     End Function
 
     '***************************************************************************************************************************

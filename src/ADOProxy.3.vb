@@ -1,10 +1,6 @@
 Option Compare Text
-#If CompDll Then
 Imports Mellaria.SAF.SAFTypeLibNET
 Partial Friend Class ADOProxy
-    Private me_SAFObject As ISAFObject
-    Private me_SAFType As String
-    Private me_ADOSet As ADODB.Recordset
 
     ''--------------------------------------------------------------------------------
     ''this is here so it can be called from the scripts.
@@ -88,4 +84,3 @@ ExportLinkError:
     End Function
 '--------------------------------------------------------------------------------    
 End Class
-#End If

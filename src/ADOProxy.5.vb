@@ -9,7 +9,7 @@ Imports ADODB
 Partial Friend Class ADOProxy
 #Region "Methods"
 	'M:Import current record
-	Public Function ImportRecord(FindOption As String, Optional NoDuplicates As Boolean = False, Optional NewRecord As Boolean = False, Optional LastTable As String = "",
+	Public Function ImportRecord(Optional FindOption As String = "", Optional NoDuplicates As Boolean = False, Optional NewRecord As Boolean = False, Optional LastTable As String = "",
 	 Optional DMaster As Boolean = False, Optional ImportLinksOnly As Boolean = False, Optional Mode As String = "") As Boolean
 		Dim i As Integer, n As Integer, x As Integer, cl As Integer
 		Dim ls As ISAFConnect
@@ -170,7 +170,7 @@ Partial Friend Class ADOProxy
 										If IsNothing(ov) Then
 											ov = File2Bin(g_ADOMaster.FilePath & "\" & Convert.ToString(GetADOField("ID", 0)) & ".rpt", ReadMode.ReadBinaryMode)
 											If IsNothing(ov) Then
-												g_ImpMessages = g_ImpMessages & UIStrings.SStr(UIStrings.safStrings.str_msgMissingBlobFile, Convert.ToString(GetADOField("DXCode", 0)) & ".rpt", Convert.ToString(GetADOField("ID", 0)) & ".rpt") & vbCrLf
+												g_ImpMessages = g_ImpMessages & UIStrings.SStr(UIStrings.safStrings.msg_ImpCannotOpen, Convert.ToString(GetADOField("DXCode", 0)) & ".rpt", Convert.ToString(GetADOField("ID", 0)) & ".rpt") & vbCrLf
 												GoTo Cleanup
 											End If
 										End If

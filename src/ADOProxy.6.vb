@@ -242,13 +242,13 @@ ExitFunc:
                     TmpResult = False
                 Case (DataTypeEnum.adDate)
                     TmpResult = System.DateTime.FromOADate(0)
-                Case (DataTypeEnum.adCurrency, DataTypeEnum.adDouble, DataTypeEnum.adInteger)
+                Case DataTypeEnum.adCurrency, DataTypeEnum.adDouble, DataTypeEnum.adInteger
                     If Left(FieldName, 2) = "ID" AndAlso FieldName <> "IDENTITYCODE" Then
                         TmpResult = Nothing
                     Else
                         TmpResult = 0
                     End If
-                Case (DataTypeEnum.adVarWChar, DataTypeEnum.adLongVarWChar)
+                Case DataTypeEnum.adVarWChar, DataTypeEnum.adLongVarWChar
                     TmpResult = ""
                 Case Else
                     TmpResult = Nothing

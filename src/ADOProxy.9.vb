@@ -90,6 +90,7 @@ Partial Friend Class ADOProxy
 		im_Newer = 4
 		im_Same = 5
 		im_Older = 6
+		saoImportVirtual = 7
 	End Enum
 
 End Class

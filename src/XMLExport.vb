@@ -36,18 +36,18 @@ Public Class XMLExport
         End Set
     End Property
 
-    Public Property Mode() As String
+    Public Property Mode() As String Implements ISAFImportExportNET.Mode
         Get
             Return mMode
         End Get
         Set(ByVal Value As String)
             mMode = Value
             If mMode = "Packed" Then
-                ParamsValue(me_Properties, "Filemask") = SStr(safStrings.str_XMLxPackedFilterMask, "", "")
+                ParamsValue(me_Properties, "Filemask") = SStr(safStrings.strZipFileMask, "", "")
             ElseIf mMode = "REV" Then
-                ParamsValue(me_Properties, "Filemask") = SStr(safStrings.str_XMLxReversedFilterMask, "", "")
+                ParamsValue(me_Properties, "Filemask") = SStr(safStrings.strXMLFileMaskREV, "", "")
             Else
-                ParamsValue(me_Properties, "Filemask") = SStr(safStrings.str_XMLxNormalFilterMask, "", "")
+                ParamsValue(me_Properties, "Filemask") = SStr(safStrings.strXMLFileMask, "", "")
             End If
         End Set
     End Property
@@ -562,11 +562,11 @@ PROC_MUSTEND:
                 safProgID = "." + me_SAFObject.safType
         End Select
         If Mode = "Packed" Then
-            ParamsValue(me_Properties, "Filemask") = SStr(safStrings.str_XMLxPackedFilterMask, "", "")
+            ParamsValue(me_Properties, "Filemask") = SStr(safStrings.strZipFileMask, "", "")
         ElseIf Mode = "REV" Then
-            ParamsValue(me_Properties, "Filemask") = SStr(safStrings.str_XMLxReversedFilterMask, "", "")
+            ParamsValue(me_Properties, "Filemask") = SStr(safStrings.strXMLFileMaskREV, "", "")
         Else
-            ParamsValue(me_Properties, "FileMask") = SStr(safStrings.str_XMLxNormalFilterMask, CStr(safProgID), safProgID)
+            ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strXMLFileMask, CStr(safProgID), safProgID)
         End If
 
         Return True
@@ -591,11 +591,11 @@ PROC_MUSTEND:
     Public Sub Init()
         me_Properties = CreateParams()
         If Mode = "Packed" Then
-            ParamsValue(me_Properties, "Filemask") = SStr(safStrings.str_XMLxPackedFilterMask, "", "")
+            ParamsValue(me_Properties, "Filemask") = SStr(safStrings.strZipFileMask, "", "")
         ElseIf Mode = "REV" Then
-            ParamsValue(me_Properties, "Filemask") = SStr(safStrings.str_XMLxReversedFilterMask, "", "")
+            ParamsValue(me_Properties, "Filemask") = SStr(safStrings.strXMLFileMaskREV, "", "")
         Else
-            ParamsValue(me_Properties, "FileMask") = SStr(safStrings.str_XMLxNormalFilterMask, "", "")
+            ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strXMLFileMask, "", "")
         End If
         ' The "Mode" parameter always starts as "Normal", regardless of the Mode passed to the
         ' constructor.
@@ -607,11 +607,11 @@ PROC_MUSTEND:
         me_Properties = Nothing
     End Sub
 
-    Public Function ImportData(ByVal SAFConnect As ISAFConnect, ByVal FileName As String) As Object
+    Public Function ImportData(ByVal SAFConnect As ISAFConnect, ByVal FileName As String) As Object Implements ISAFImportExportNET.ImportData
         Return Nothing
     End Function
 
-    Public ReadOnly Property ImportFileMask() As String
+    Public ReadOnly Property ImportFileMask() As String Implements ISAFImportExportNET.ImportFileMask
         Get
             Return ""
         End Get

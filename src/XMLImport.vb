@@ -31,9 +31,9 @@ Public Class XMLImport
     Private ReadOnly Property ISAFImportExportNET_ImportFileMask As String Implements ISAFImportExportNET.ImportFileMask
         Get
             If Me.Mode = "REV" Then
-                ISAFImportExportNET_ImportFileMask = SStr(safStrings.str_SafRevFiles, "", "")
+                ISAFImportExportNET_ImportFileMask = SStr(safStrings.strXMLFileMaskREV, "", "")
             Else
-                ISAFImportExportNET_ImportFileMask = SStr(safStrings.str_SafFiles, "", "")
+                ISAFImportExportNET_ImportFileMask = SStr(safStrings.strXMLzFileMask, "", "")
             End If
         End Get
     End Property
@@ -47,7 +47,7 @@ Public Class XMLImport
         End Set
     End Property
 
-    Public Property [Mode] As String
+    Public Property [Mode] As String Implements ISAFImportExportNET.Mode
         Get
             Return mMode
         End Get
@@ -583,17 +583,15 @@ ImportExit:
     End Sub
 
     'Export the data....
-    Public Function ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object
+    Public Function ExportData(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData
         'Do nothing...
         ExportData = Nothing
     End Function
 
-    Private Property Mode1 As String Implements ISAFImportExportNET.Mode
-
-    Public Function SetOptions(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object) As Boolean
+    Public Function SetOptions(ByVal SAFObject As SAFTypeLibNET.ISAFObject, ByVal Selection As Object) As Boolean Implements ISAFImportExportNET.SetOptions
         Return False
     End Function
 
-    Public Property IsNETPlugin As Boolean
+    Public Property IsNETPlugin As Boolean Implements ISAFImportExportNET.IsNETPlugin
 
 End Class

@@ -207,7 +207,7 @@ ErrHandler:
                     ' Each field column gets one share of the width, leaving about two shares for
                     ' the extra columns. With the 546-pixel list and 5 fields, each field column
                     ' is 546 / 7 = 78 pixels wide.
-                    objHeader = .Add(mSAFServer.Translate(mFieldsColl(i), SAFLanguageEnum.SAFLangScript, SAFLanguageEnum.SAFLangCurrent), lvwImpList.Width / (iFieldsCollCnt + 2))
+                    objHeader = .Add(mSAFServer.Translate(mFieldsColl(i), SAFLanguageEnum.SAFLangScript, SAFLanguageEnum.SAFLangCurrent), lvwImpList.Width \ (iFieldsCollCnt + 2))
                     objHeader.Name = mFieldsColl(i)
                 Next i
 
@@ -216,19 +216,19 @@ ErrHandler:
                 ' For reports, the file date column is placed before the last field, and the
                 ' database save date comes after it.
                 For i = 0 To iFieldsCollCnt - 2
-                    objHeader = .Add(mSAFServer.Translate(mFieldsColl(i), SAFLanguageEnum.SAFLangScript, SAFLanguageEnum.SAFLangCurrent), lvwImpList.Width / (iFieldsCollCnt + 2))
+                    objHeader = .Add(mSAFServer.Translate(mFieldsColl(i), SAFLanguageEnum.SAFLangScript, SAFLanguageEnum.SAFLangCurrent), lvwImpList.Width \ (iFieldsCollCnt + 2))
                     objHeader.Name = mFieldsColl(i)
                 Next i
 
-                objHeader = .Add(SStr(safStrings.str_RptFileDate), lvwImpList.Width / 10)
+                objHeader = .Add(SStr(safStrings.str_RptFileDate), lvwImpList.Width \ 10)
                 objHeader.Name = "RptFileDate"
-                objHeader = .Add(mSAFServer.Translate(mFieldsColl(iFieldsCollCnt - 1), SAFLanguageEnum.SAFLangScript, SAFLanguageEnum.SAFLangCurrent), lvwImpList.Width / (iFieldsCollCnt + 2))
+                objHeader = .Add(mSAFServer.Translate(mFieldsColl(iFieldsCollCnt - 1), SAFLanguageEnum.SAFLangScript, SAFLanguageEnum.SAFLangCurrent), lvwImpList.Width \ (iFieldsCollCnt + 2))
                 objHeader.Name = mFieldsColl(iFieldsCollCnt - 1)
-                objHeader = .Add(SStr(safStrings.str_SaveDate), lvwImpList.Width / 10)
+                objHeader = .Add(SStr(safStrings.str_SaveDate), lvwImpList.Width \ 10)
                 objHeader.Name = "SaveDate"
             End If
 
-            objHeader = .Add(SStr(safStrings.str_InXMLFile), lvwImpList.Width / 10)
+            objHeader = .Add(SStr(safStrings.str_InXMLFile), lvwImpList.Width \ 10)
             objHeader.Name = "InXMLFile"
 
         End With
