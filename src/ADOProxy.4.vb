@@ -254,7 +254,7 @@ Partial Friend Class ADOProxy
 
                     Do While Not me_ADOSet.EOF
 
-                      If CStr(me_ADOSet.Fields("DXCSAFTREE").Value) = TreeID Then
+                      If Convert.ToString(me_ADOSet.Fields("DXCSAFTREE").Value) = TreeID Then
                         me_ADOSet.Fields("DXCSAFTREE").Value = NewTreeID
                         me_ADOSet.Update()
                       End If
@@ -278,7 +278,7 @@ Partial Friend Class ADOProxy
 
                         Do While Not SCSet.EOF
 
-                          If CStr(SCSet.Fields("DXCSAFTREE").Value) = TreeID Then
+                          If Convert.ToString(SCSet.Fields("DXCSAFTREE").Value) = TreeID Then
                             SCSet.Fields("DXCSAFTREE").Value = NewTreeID
                           End If
                           ' Every shortcut row gets a fresh SAFIndex, not only those under the

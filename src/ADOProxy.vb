@@ -276,7 +276,7 @@ err_:
 	Public Function ExportRSet(ByRef SAFObject As ISAFObject, Optional ByVal BackLink As String = "", Optional ByVal BackID As Object = Nothing, Optional ByVal LastTable As String = "", Optional ByVal Mode As String = "") As ADOProxyErrors
 		Dim SAF_BackID As Object
 
-		SAF_BackID = BackID
+		SAF_BackID = If(TypeOf BackID Is ADODB.Field, CType(BackID, ADODB.Field).Value, BackID)
 		'2
 		SAFObject.FirstRec()
 
