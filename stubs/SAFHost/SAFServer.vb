@@ -30,7 +30,7 @@ Namespace Mellaria.SAF.SAFHost
             Db.Open()
             If create Then
                 Try
-                    Execute(File.ReadAllText(SampleScript()), Nothing)
+                    Execute(File.ReadAllText(Path.Combine(Path.GetDirectoryName(GetType(SAFServer).Assembly.Location), "sample.sql")), Nothing)
                 Catch
                     Db.Close()
                     File.Delete(databasePath)
@@ -38,14 +38,6 @@ Namespace Mellaria.SAF.SAFHost
                 End Try
             End If
         End Sub
-
-        Private Shared Function SampleScript() As String
-            Dim dir = Path.GetDirectoryName(GetType(SAFServer).Assembly.Location)
-            For Each p In {Path.Combine(dir, "sample.sql"), Path.Combine(dir, "SAFHost", "sample.sql")}
-                If File.Exists(p) Then Return p
-            Next
-            Throw New FileNotFoundException("sample.sql not found beside " & dir)
-        End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
             Db.Dispose()
