@@ -511,7 +511,7 @@ PROC_MUSTEND:
         If Convert.ToString(ParamsValue(me_Properties, CStr("General"), CStr("LogFile"))) <> "" Then
             If Trim(g_ExpMessages) <> "" Then
                 Dim sw As New StreamWriter(Convert.ToString(ParamsValue(me_Properties, CStr("General"), CStr("LogFile"))), True)
-                sw.Write(vbCrLf + "****** Errors " & Convert.ToString(Today) & " " & Convert.ToString(TimeOfDay) & " ******" + vbCrLf & Convert.ToString(g_ExpMessages))
+                sw.Write(vbCrLf + "****** Errors " & CStr(Today) & " " & CStr(TimeOfDay) & " ******" + vbCrLf & Convert.ToString(g_ExpMessages))
                 sw.Close()
             End If
         End If
