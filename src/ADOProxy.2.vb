@@ -311,8 +311,8 @@ Partial Friend Class ADOProxy
 
                     ' Blank values are left unset in the new row. A blank DXCode, a blank
                     ' option-list SAFIndex or a blank DocGUID ends the export of this record
-                    ' before Update, whether the message is only collected or the export is
-                    ' cancelled.
+                    ' before Update, whether the message is only collected (and the new row
+                    ' dropped) or the export is cancelled.
                     If Not IsBlank Then
                         CurField.Value = TValue
                     ElseIf CurField.Name = "DXCode" And Me.me_SAFType <> "BQStatementRow" Then
@@ -323,6 +323,7 @@ Partial Friend Class ADOProxy
                         g_SAFServer.Translate("Err_MustHaveaValue", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface)
                         If g_SkipExpErrors Then
                             g_ExpMessages = g_ExpMessages & NewMessage & vbNewLine
+                            Me.me_ADOSet.CancelUpdate()
                         Else
                             Err.Description = g_SAFServer.Translate("Mes_CancelExport", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & vbNewLine & NewMessage
                             ExportRecord = ADOProxyErrors.apeUserAbort
@@ -335,6 +336,7 @@ Partial Friend Class ADOProxy
                         g_SAFServer.Translate("Err_MustHaveaValue", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface)
                         If g_SkipExpErrors Then
                             g_ExpMessages = g_ExpMessages & NewMessage & vbNewLine
+                            Me.me_ADOSet.CancelUpdate()
                         Else
                             Err.Description = g_SAFServer.Translate("Mes_CancelExport", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & vbNewLine & NewMessage
                             ExportRecord = ADOProxyErrors.apeUserAbort
@@ -347,6 +349,7 @@ Partial Friend Class ADOProxy
                         g_SAFServer.Translate("Err_MustHaveaValue", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface)
                         If g_SkipExpErrors Then
                             g_ExpMessages = g_ExpMessages & NewMessage & vbNewLine
+                            Me.me_ADOSet.CancelUpdate()
                         Else
                             Err.Description = g_SAFServer.Translate("Mes_CancelExport", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & vbNewLine & NewMessage
                             ExportRecord = ADOProxyErrors.apeUserAbort

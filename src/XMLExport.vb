@@ -520,6 +520,7 @@ PROC_MUSTEND:
         If Not g_Continuous Then
             me_ADOProxy = Nothing
             g_SAFServer = Nothing
+            g_ExpMessages = ""
             For Each saX1 In g_ADOProxies.Values
                 saX1.Destroy()
             Next
