@@ -52,8 +52,9 @@ Partial Friend Class ADOProxy
 				If Mid(FieldValue, CharPos + 1, 1) = "," Then
 					QualifiedLink &= ","
 					' Skips the second comma of a doubled pair so the loop does not read it
-					' again as a separator.
+					' again, and clears NextChar so the pair does not end the reference.
 					CharPos = CharPos + 1
+					NextChar = ""
 				End If
 			Else
 				QualifiedLink &= NextChar
