@@ -43,14 +43,14 @@ Module Program
     End Function
 
     Private Function Run(args As String()) As Integer
-        Dim db As String = Nothing, lang As SAFLanguageEnum = SAFLanguageEnum.SAFEstLang, langGiven As Boolean = False
+        Dim db As String = Nothing, lang As SAFLanguageEnum = SAFLanguageEnum.SAFEstLang
         Dim rest As New List(Of String)
         Dim i As Integer = 0
         While i < args.Length
             If args(i) = "--db" AndAlso i + 1 < args.Length Then
                 db = args(i + 1) : i += 2
             ElseIf args(i) = "--lang" AndAlso i + 1 < args.Length Then
-                lang = CType(CInt(args(i + 1)), SAFLanguageEnum) : langGiven = True : i += 2
+                lang = CType(CInt(args(i + 1)), SAFLanguageEnum) : i += 2
             Else
                 rest.Add(args(i)) : i += 1
             End If
@@ -73,7 +73,7 @@ Module Program
 
             Case "export"
                 If rest.Count < 5 Then Return Usage()
-                Dim module1 As ISAFImportExportNET = Create(plugin, rest(1), lang, langGiven, rest.Skip(5))
+                Dim module1 As ISAFImportExportNET = Create(plugin, rest(1), lang, rest.Skip(5))
                 If module1 Is Nothing Then Return 1
                 ' The host's current list: the type's records, as a list window opens them.
                 Dim list As ISAFObject = server.InitObject(rest(2), "", "", "", SAFRecordSetType.srDynaset)
@@ -87,7 +87,7 @@ Module Program
 
             Case "import"
                 If rest.Count < 3 Then Return Usage()
-                Dim module1 As ISAFImportExportNET = Create(plugin, rest(1), lang, langGiven, rest.Skip(3))
+                Dim module1 As ISAFImportExportNET = Create(plugin, rest(1), lang, rest.Skip(3))
                 If module1 Is Nothing Then Return 1
                 Console.WriteLine("File mask: " & module1.ImportFileMask)
                 Dim result As Object = module1.ImportData(server.SAFConnect, HostPath(rest(2)))
@@ -97,9 +97,9 @@ Module Program
         Return Usage()
     End Function
 
-    ''' <summary>CreatePlugin(name[, language]), the callback, then KEY=VALUE into Properties or Mode.</summary>
-    Private Function Create(plugin As ISAFPluginNET, name As String, lang As SAFLanguageEnum, langGiven As Boolean, settings As IEnumerable(Of String)) As ISAFImportExportNET
-        Dim m As ISAFImportExportNET = If(langGiven, plugin.CreatePlugin(name, lang), plugin.CreatePlugin(name))
+    ''' <summary>CreatePlugin(name, language), the callback, then KEY=VALUE into Properties or Mode.</summary>
+    Private Function Create(plugin As ISAFPluginNET, name As String, lang As SAFLanguageEnum, settings As IEnumerable(Of String)) As ISAFImportExportNET
+        Dim m As ISAFImportExportNET = plugin.CreatePlugin(name, lang)
         If m Is Nothing Then Console.Error.WriteLine("No module named " & name) : Return Nothing
         m.Callback = New ConsoleCallback()
         For Each s As String In settings

@@ -97,9 +97,9 @@ Namespace Mellaria.SAF.SAFHost
                 Return New SAFObject(mServer, target, filter, "", SAFServer.Params("@link", key), Me)
             End Get
             Set(value As Object)
-                Dim r = Row
-                Dim c = If(mType Is Nothing, Nothing, mType.FindColumn(Name))
                 If mType Is Nothing Then Throw New InvalidOperationException("The result of a SQL query is read-only.")
+                Dim r = Row
+                Dim c = mType.FindColumn(Name)
                 If r Is Nothing Then Throw New InvalidOperationException("There is no current record in " & SAFType & ".")
                 If c Is Nothing Then Throw New ArgumentException("There is no column '" & Name & "' in " & SAFType & ".")
                 r(c.Name) = If(IsDBNull(value), Nothing, value)
