@@ -170,16 +170,18 @@ Public Class ImportTests
 
     <Fact>
     Public Sub ShortcutModeRestoresShortcutsAndRefusesAnyOtherMaster()
-        H.Export(One, "XMLExport", "SAFShortcut", {1, 2}, H.WinPath("shortcuts.xml"))
+        ' Units has no saved user settings.
+        Sql(One, "INSERT INTO SAFShortcut (ID,IDSAFTree,Name,SAFIndex,SAFType) VALUES (3,2,'Units','{B0000000-0000-0000-0000-000000000003}','GRUnit')")
+        H.Export(One, "XMLExport", "SAFShortcut", {1, 2, 3}, H.WinPath("shortcuts.xml"))
         H.Export(One, "XMLExport", "SAFTree", {2}, H.WinPath("tree.xml"))
         Sql(Two, "DELETE FROM SAFUDefault; DELETE FROM SAFShortcut")
         Dim import = H.Create("XMLImport", "NoUI=1")
         import.Mode = "SAFShortcut"
         Assert.Equal(CObj(True), import.ImportData(Two.SAFConnect, H.WinPath("shortcuts.xml")))
         ' The same indexes, in their folders, with the user's layout.
-        Assert.Equal({"2|Articles|{B0000000-0000-0000-0000-000000000001}", "3|Invoices|{B0000000-0000-0000-0000-000000000002}"},
+        Assert.Equal({"2|Articles|{B0000000-0000-0000-0000-000000000001}", "3|Invoices|{B0000000-0000-0000-0000-000000000002}", "2|Units|{B0000000-0000-0000-0000-000000000003}"},
                      Rows(Two, "SELECT IDSAFTree, Name, SAFIndex FROM SAFShortcut ORDER BY Name"))
-        Assert.Equal({"Articles|1|10|10|640|480|My articles|Grid", "Invoices|1|20|20|800|600||List"},
+        Assert.Equal({"Articles|1|10|10|640|480|My articles|Grid", "Invoices|1|20|20|800|600||List", "Units|1|0|0|0|0||"},
                      Rows(Two, "SELECT S.Name, IDSAFUser, XLeft, XTop, Width, Height, D.Comments, Layout FROM SAFUDefault D JOIN SAFShortcut S ON S.ID=D.IDSAFShortcut ORDER BY S.Name"))
 
         import = H.Create("XMLImport", "NoUI=1")

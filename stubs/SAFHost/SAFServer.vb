@@ -260,6 +260,12 @@ Namespace Mellaria.SAF.SAFHost
             Return v
         End Function
 
+        ''' <summary>A string written to a numeric column is stored as a number, "" as 0, as the host's database does.</summary>
+        Private Shared Function AsColumnType(v As Object, type As SAFDataType) As Object
+            If Not TypeOf v Is String OrElse Not {SAFDataType.FTInteger, SAFDataType.FTFloat, SAFDataType.FTCurrency}.Contains(type) Then Return v
+            Return If(CStr(v).Trim() = "", 0, Convert.ToDouble(v, CultureInfo.InvariantCulture))
+        End Function
+
         ''' <summary>Inserts (new ID) or updates the record's changed columns; a document's header
         ''' columns go to GDocument, the others to its own table with the same ID.</summary>
         Friend Function SaveRow(t As SAFTypeInfo, row As Dictionary(Of String, Object), changed As ICollection(Of String), isNew As Boolean) As Long
@@ -269,7 +275,7 @@ Namespace Mellaria.SAF.SAFHost
                 For Each table In t.Tables
                     Dim tbl = table
                     Dim cols = t.Columns.Where(Function(c) c.Table = tbl AndAlso c.Name <> "ID" AndAlso changed.Contains(c.Name)).Select(Function(c) c.Name).ToList()
-                    Dim p = cols.ToDictionary(Function(c) "@" & c, Function(c) row(c))
+                    Dim p = cols.ToDictionary(Function(c) "@" & c, Function(c) AsColumnType(row(c), t.FindColumn(c).FType))
                     p("@ID") = id
                     If isNew Then
                         If id IsNot Nothing Then cols.Insert(0, "ID")
