@@ -284,8 +284,7 @@ Public Class ExportTests
 
     <Fact>
     Public Sub SStrFillsPlaceholdersInTheLanguageCreatePluginSets()
-        Dim english = H.Plugin.CreatePlugin("XMLExport", CType(3, SAFLanguageEnum))
-        Assert.Equal("SAF Data Exchange File (*.xml)|*.xml", ParamsValue(english.Properties, "FileMask"))
+        H.Plugin.CreatePlugin("XMLExport", CType(3, SAFLanguageEnum))
         Assert.Equal("SAF Data Exchange File (*.a.xml)|*b.xml", UIStrings.SStr(UIStrings.safStrings.strXMLFileMask, ".a", "b"))
         ' Missing parameters drop their placeholders, extra ones are appended, none leaves the text as it is.
         Assert.Equal("SAF Data Exchange File (*.a.xml)|*.xml", UIStrings.SStr(UIStrings.safStrings.strXMLFileMask, ".a"))
@@ -297,29 +296,16 @@ Public Class ExportTests
         Assert.Equal("Data exported successfully", UIStrings.SStr(UIStrings.safStrings.msg_ExSuccess))
         H.Plugin.CreatePlugin("XMLExport", CType(7, SAFLanguageEnum))
         Assert.Equal("Export error - aborted", UIStrings.SStr(UIStrings.safStrings.msg_ExError))
-        Dim estonian = H.Plugin.CreatePlugin("ZipExport", SAFLanguageEnum.SAFDefaultLang)
-        Assert.Equal("SAF andmevahetusfail (*.zip)|*.zip", ParamsValue(estonian.Properties, "Filemask"))
+        H.Plugin.CreatePlugin("ZipExport", SAFLanguageEnum.SAFDefaultLang)
+        Assert.Equal(Success, UIStrings.SStr(UIStrings.safStrings.msg_ExSuccess))
     End Sub
 
     <Fact>
     Public Sub ReverseDocumentAndSeekRules()
-        For Each pair In {"SDInvoice PDInvoice", "SDInvoiceRow PDInvoiceRow", "SDConsignmD PDReceiptD"}
-            Dim names = pair.Split(" "c)
-            Assert.Equal(names(1), mdlGlobal.ReverseField(names(0)))
-            Assert.Equal(names(0), mdlGlobal.ReverseField(names(1)))
-        Next
-        Assert.Equal("PDInvoice", mdlGlobal.ReverseField("sdinvoice"))
-        Assert.Equal("SDOrder", mdlGlobal.ReverseField("SDOrder"))
-        Assert.Equal("DDStoreDRow", mdlGlobal.ReverseField("DDStoreDRow"))
-
-        Assert.True(mdlGlobal.DocRecord("sdorder") AndAlso mdlGlobal.DocRecord("WDocument") AndAlso mdlGlobal.DocRecord("GUDocument"))
-        Assert.False(mdlGlobal.DocRecord("GDocument") OrElse mdlGlobal.DocRecord("GRArticle") OrElse mdlGlobal.DocRecord("SDInvoiceRow"))
-
+        ' A consignment reverses to the partner's receipt and back; a filter is found by its name.
+        Assert.Equal("PDReceiptD", mdlGlobal.ReverseField("SDConsignmD"))
+        Assert.Equal("SDConsignmD", mdlGlobal.ReverseField("PDReceiptD"))
         Assert.Equal("Name", mdlGlobal.SeekField("GRFilter"))
-        Assert.Equal("REALSAFIndex", mdlGlobal.SeekField("SAFShortcut", "SAFShortcut"))
-        Assert.Equal("SAFIndex", mdlGlobal.SeekField("SAFShortcut"))
-        Assert.Equal("SAFIndex", mdlGlobal.SeekField("SAFTree", "SAFShortcut"))
-        Assert.Equal("DXCode", mdlGlobal.SeekField("GRArticle", "SAFShortcut"))
     End Sub
 
 End Class

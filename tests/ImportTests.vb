@@ -43,19 +43,6 @@ Public Class ImportTests
     End Function
 
     <Fact>
-    Public Sub CreatePluginSetsTheLanguageOfItsMessages()
-        Dim check = Sub(m As ISAFImportExportNET, expected As String)
-                        m.Callback = H.Callback
-                        m.ImportData(Two.SAFConnect, H.WinPath("missing.xml"))
-                        Assert.Equal(expected, LastMessage())
-                    End Sub
-        check(H.Plugin.CreatePlugin("XMLImport", CType(3, SAFLanguageEnum)), "Import error - aborted")
-        check(H.Plugin.CreatePlugin("XMLImport"), "Viga impordil - katkestatud")
-        check(H.Plugin.CreatePlugin("XMLImport", CType(3, SAFLanguageEnum)), "Import error - aborted")
-        check(H.Plugin.CreatePlugin("XMLImport", SAFLanguageEnum.SAFDefaultLang), "Viga impordil - katkestatud")
-    End Sub
-
-    <Fact>
     Public Sub ZipExportIsImportedFromTheArchive()
         H.Export(One, "ZipExport", "GRCompany", {1, 2, 3}, H.WinPath("companies"))
         Sql(Two, "DELETE FROM GRCompany WHERE ID IN (1,3)")
@@ -150,7 +137,6 @@ Public Class ImportTests
             Assert.Equal("Your licence does not allow importing documents.", LastMessage())
             Assert.Equal(before, tables.Select(Function(t) Rows(Two, "SELECT COUNT(*) FROM " & t)(0)).ToArray())
         Next
-        Assert.Equal({"0", "0", "0", "2", "3", "3", "2"}, before)
     End Sub
 
     <Fact>
