@@ -15,9 +15,6 @@ Public Class ADOTests
         Directory.CreateDirectory(Path.Combine(mDir, "export", "index.xml.files"))
         mMasterPath = Path.Combine(mDir, "export").Replace("/", "\") & "\"
         mIndex = mMasterPath & "index.xml"
-        mdlGlobal.g_ADOProxies = New Dictionary(Of String, ADOProxy)
-        mdlGlobal.g_ADOConn = Nothing
-        mdlGlobal.g_FastImport = False
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
