@@ -158,6 +158,8 @@ Partial Friend Class ADOProxy
                                 FieldIndex = InStr(KK + 1, Convert.ToString(TValue), vbNewLine, CompareMethod.Text)
                                 If FieldIndex > 0 Then
                                     KK = InStr(FieldIndex + 1, Convert.ToString(TValue), vbNewLine, CompareMethod.Text)
+                                    ' The last line has no line break after it; it runs to the end.
+                                    If KK = 0 Then KK = Len(Convert.ToString(TValue)) + 1
                                     If InStr(1, Mid(Convert.ToString(TValue), FieldIndex + 1, KK - FieldIndex), "(filter)", CompareMethod.Text) > 1 Then
                                         TValue = Left(Convert.ToString(TValue), FieldIndex) + Mid(Convert.ToString(TValue), KK + 2)
                                     End If
@@ -311,19 +313,19 @@ Partial Friend Class ADOProxy
 
                     ' Blank values are left unset in the new row. A blank DXCode, a blank
                     ' option-list SAFIndex or a blank DocGUID ends the export of this record
-                    ' before Update, whether the message is only collected (and the new row
-                    ' dropped) or the export is cancelled.
+                    ' before Update and drops the new row, whether the message is only
+                    ' collected or the export is cancelled.
                     If Not IsBlank Then
                         CurField.Value = TValue
                     ElseIf CurField.Name = "DXCode" And Me.me_SAFType <> "BQStatementRow" Then
                         NewMessage = g_SAFServer.Translate(CStr(Me.me_SAFObject.SAFType), SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & _
                         " - " & g_SAFServer.Translate("Code", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & ":" & _
-                        Convert.ToString(If(IsDBNull(Me.me_SAFObject.Field("Code")), "'', ID:" & Convert.ToString(Me.me_SAFObject.Field("ID")), Me.me_ADOSet.Fields("Code").Value)) & _
+                        Convert.ToString(If(IsDBNull(Me.me_SAFObject.Field("Code")), "'', ID:" & Convert.ToString(Me.me_SAFObject.Field("ID")), Me.me_SAFObject.Field("Code"))) & _
                         " - " & g_SAFServer.Translate("DXCode", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & _
                         g_SAFServer.Translate("Err_MustHaveaValue", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface)
+                        Me.me_ADOSet.CancelUpdate()
                         If g_SkipExpErrors Then
                             g_ExpMessages = g_ExpMessages & NewMessage & vbNewLine
-                            Me.me_ADOSet.CancelUpdate()
                         Else
                             Err.Description = g_SAFServer.Translate("Mes_CancelExport", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & vbNewLine & NewMessage
                             ExportRecord = ADOProxyErrors.apeUserAbort
@@ -334,9 +336,9 @@ Partial Friend Class ADOProxy
                         Convert.ToString(Me.me_SAFObject.Field("ID")) & " - " & _
                         g_SAFServer.Translate("SAFIndex", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & _
                         g_SAFServer.Translate("Err_MustHaveaValue", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface)
+                        Me.me_ADOSet.CancelUpdate()
                         If g_SkipExpErrors Then
                             g_ExpMessages = g_ExpMessages & NewMessage & vbNewLine
-                            Me.me_ADOSet.CancelUpdate()
                         Else
                             Err.Description = g_SAFServer.Translate("Mes_CancelExport", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & vbNewLine & NewMessage
                             ExportRecord = ADOProxyErrors.apeUserAbort
@@ -347,9 +349,9 @@ Partial Friend Class ADOProxy
                         " ID: " & Convert.ToString(Me.me_SAFObject.Field("ID")) & " - " & _
                         g_SAFServer.Translate("DocGUID", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & _
                         g_SAFServer.Translate("Err_MustHaveaValue", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface)
+                        Me.me_ADOSet.CancelUpdate()
                         If g_SkipExpErrors Then
                             g_ExpMessages = g_ExpMessages & NewMessage & vbNewLine
-                            Me.me_ADOSet.CancelUpdate()
                         Else
                             Err.Description = g_SAFServer.Translate("Mes_CancelExport", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & vbNewLine & NewMessage
                             ExportRecord = ADOProxyErrors.apeUserAbort

@@ -500,13 +500,17 @@ L0:
         StrTmp = StrTmp & "," & Replace(Convert.ToString(.Field("DXCode")), ",", ",,")
 
         ' apeError stops the loop but still restores state and returns the codes gathered so far.
-        ' apeUserAbort skips PopState and returns an empty string, because Str2Add is only set
+        ' apeUserAbort restores state and returns an empty string, because Str2Add is only set
         ' after the loop.
         Select Case Me.ExportRecord("", Nothing, "", "")
           Case ADOProxyErrors.apeError
             Exit While
           Case ADOProxyErrors.apeNeedRescan : Me.me_Rescan = True
           Case ADOProxyErrors.apeUserAbort
+            ' PopState clears Err, whose Description carries the reason for the abort.
+            Dim AbortReason As String = Err.Description
+            Call Me.PopState()
+            Err.Description = AbortReason
             GoTo L2
         End Select
 

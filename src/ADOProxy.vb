@@ -124,7 +124,7 @@ err_:
 					'9
 					With me_ADOSet
 						'10
-						.MoveFirst()
+						If .RecordCount > 0 Then .MoveFirst()
 						Do Until .EOF
 							'12
 							.Fields("DocName").Value = ""
@@ -160,7 +160,7 @@ err_:
 					'30
 					With me_ADOSet
 						'31
-						.MoveFirst()
+						If .RecordCount > 0 Then .MoveFirst()
 						Do Until .EOF
 							'33
 							If g_ReverseITExport Then
@@ -203,9 +203,7 @@ err_:
 			TableName = PathName & TableName
 			'54
 		End If
-		' Errors from here on are ignored, so RegisterTable is still called even if the save
-		' fails.
-		On Error Resume Next
+		' A failed save raises to the caller, as the edits above do, and registers nothing.
 		'55
 		me_ADOSet.Save(TableName, ADODB.PersistFormatEnum.adPersistXML)
 		'56
@@ -330,6 +328,10 @@ err_:
 								me_Rescan = True
 								'27
 							Case ADOProxyErrors.apeUserAbort
+								' PopState clears Err, whose Description carries the reason for the abort.
+								Dim AbortReason As String = Err.Description
+								PopState()
+								Err.Description = AbortReason
 								Exit Function
 								' К несчастью, пришлось поступиться №156
 							Case ADOProxyErrors.apeNoError

@@ -415,7 +415,8 @@ Public Class XMLExport
             'Finish up package
             '********************************************
         End If
-        If Mode = "Packed" Then
+        ' A continuous call (empty FileName) has nothing to pack yet.
+        If Mode = "Packed" And FileName <> "" Then
             ' From here on, zip problems are reported through mZip_ZipError and g_ZipError,
             ' not by jumping to PROC_ERR.
             On Error Resume Next
@@ -464,7 +465,9 @@ Public Class XMLExport
             mZip = Nothing
         End If
 
-        If Not me_Callback Is Nothing Then
+        ' No success is reported after a pack error (saMsg is set only then) or for a continuous
+        ' call, which writes nothing.
+        If Not me_Callback Is Nothing And saMsg = "" And FileName <> "" Then
             me_Callback.MsgBox(123, SStr(safStrings.msg_ExSuccess), safInformation + safOKOnly, "", "", 0)
         End If
 

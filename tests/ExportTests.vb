@@ -180,7 +180,7 @@ Public Class ExportTests
         Next
 
         ' A failing step (the .files folder blocked by a file): Ask reports it, Abort ends quietly,
-        ' Ignore goes on after it and finishes the master file.
+        ' Ignore goes on after it; no table could be saved, so no index lists one.
         For Each response In {"Ask", "Ignore", "Abort"}
             H.Callback.Messages.Clear()
             File.WriteAllText(Path.Combine(H.Folder, "blocked" & response & ".xml.files"), "")
@@ -190,8 +190,34 @@ Public Class ExportTests
                 Case "Ignore" : Assert.Equal({Success}, H.Callback.Messages)
                 Case "Abort" : Assert.Empty(H.Callback.Messages)
             End Select
-            Assert.Equal(response = "Ignore", Exists("blocked" & response & ".xml"))
+            Assert.False(Exists("blocked" & response & ".xml"), response)
         Next
+    End Sub
+
+    ''' <summary>
+    ''' Calls with an empty file name gather records that the next named call writes, into one
+    ''' file or one archive; only that call reports success. A record that cancels a call leaves
+    ''' nothing of itself behind.
+    ''' </summary>
+    <Fact>
+    Public Sub CallsWithoutAFileNameGatherRecordsForTheNextNamedCall()
+        AddArticleWithoutCode()
+        Dim records = Db.InitObject("GRArticle", "", "", "", SAFRecordSetType.srOpen)
+        Dim m = H.Create("XMLExport")
+        m.ExportData(records, 1, "")
+        m.ExportData(records, 5, "")
+        m.ExportData(records, 2, H.WinPath("gathered.xml"))
+        Assert.Equal({"ART-HAMMER", "ART-NAILS"}, Column("DXCode", "gathered.xml.files", "GRArticle.xml"))
+        Assert.Equal({"The export was cancelled." & vbNewLine & "Articles - Code:NOCODE - Export code must have a value.", Success}, H.Callback.Messages)
+
+        H.Callback.Messages.Clear()
+        m = H.Create("ZipExport")
+        m.ExportData(records, 1, "")
+        m.ExportData(records, 2, H.WinPath("gathered"))
+        Assert.Equal({Success}, H.Callback.Messages)
+        Using zip = ZipFile.Read(Path.Combine(H.Folder, "gathered.zip"))
+            Assert.Equal({"ART-HAMMER", "ART-NAILS"}, Rows(Entry(zip, "gathered.xml.files/GRArticle.xml")).Select(Function(r) r("DXCode")))
+        End Using
     End Sub
 
     <Fact>
