@@ -108,7 +108,7 @@ L0:
 L0:
         ' This error number is reported as a missing XML parser. Any other error just returns
         ' False.
-        If Err.Number = 2147221162 Then
+        If Err.Number = -2147221162 Then
             Err.Description = UIStrings.SStr(UIStrings.safStrings.str_XMLParserMissing)
             Exit Function
         End If

@@ -563,6 +563,9 @@ End_For2:
 									lByCode = False
 
 									ps = GetADOProxy(fs(s).LinkObject)
+									' The restore below puts back an empty parent as it was.
+									x = 0
+									lParentName = ""
 									If ps.ParentID <> 0 Then
 										x = ps.ParentID
 									End If

@@ -44,10 +44,16 @@ Partial Friend Class ADOProxy
             'ПРоверяем8Х-я ВидОперации есть в GDocument ?
             If (ParentName = "SDConsignmD" Or ParentName = "PDReceiptD") And me_SAFType Like "?DOrder" Then
                 TempProxy = mdlGlobal.GetADOProxy("GDocument")
-                If TempProxy.Is_ImpMaster("DocGUID='" & Convert.ToString(FValue) & "'") And InStr(1, mdlGlobal.g_ImportedDocIDs, "," & Convert.ToString(GetADOField("ID")) & ",", CompareMethod.Text) = 0 Then
-                    TempProxy = mdlGlobal.GetADOProxy(me_SAFType)
-                    If Not TempProxy.ImportRecord("DocGUID='" & Convert.ToString(FValue) & "'", False, False, ParentName, False, False, Mode) Then
-                        mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & me_SAFType & vbTab & " GUID: " & Convert.ToString(FValue) & mdlGlobal.gImpRecError & vbNewLine
+                If TempProxy.Is_ImpMaster("DocGUID='" & Convert.ToString(FValue) & "'") Then
+                    ' The order's own row, found by its GUID, gives the ID that
+                    ' g_ImportedDocIDs holds once the order was imported.
+                    me_ADOSet.MoveFirst()
+                    me_ADOSet.Find(sFilter, , SearchDirectionEnum.adSearchForward)
+                    If InStr(1, mdlGlobal.g_ImportedDocIDs, "," & Convert.ToString(GetADOField("ID")) & ",", CompareMethod.Text) = 0 Then
+                        TempProxy = mdlGlobal.GetADOProxy(me_SAFType)
+                        If Not TempProxy.ImportRecord("DocGUID='" & Convert.ToString(FValue) & "'", False, False, ParentName, False, False, Mode) Then
+                            mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & me_SAFType & vbTab & " GUID: " & Convert.ToString(FValue) & mdlGlobal.gImpRecError & vbNewLine
+                        End If
                     End If
                 End If
                 TempProxy = Nothing
@@ -266,7 +272,8 @@ ExitFunc:
 
         If FindOption <> "" Then
 
-            A_Bookmark = me_ADOSet.Bookmark
+            ' At EOF or in an empty set there is no bookmark to read or restore.
+            If Not me_ADOSet.EOF And Not me_ADOSet.BOF Then A_Bookmark = me_ADOSet.Bookmark
 
             With me_ADOSet
 
@@ -281,7 +288,7 @@ ExitFunc:
 
             End With
 
-            me_ADOSet.Bookmark = A_Bookmark
+            If Not IsNothing(A_Bookmark) Then me_ADOSet.Bookmark = A_Bookmark
 
         End If
 

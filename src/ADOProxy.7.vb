@@ -264,7 +264,7 @@ none:
 						' The N prefix sends the codes as Unicode literals. GUID keys are sent
 						' without it.
 						Codes = Codes & "N'" & Replace(Convert.ToString(.Fields("Name").Value), "'", "''") & "',"
-					ElseIf SAFType = "SAFShortcut" Or SAFType = "SAFTree" Or SAFType = "SAFOptionList" Then
+					ElseIf SAFType = "SAFShortcut" Or SAFType = "SAFTree" Or SAFType = "SAFOptionList" Or SAFIndex Then
 						If Mode = "SAFShortcut" And SAFType = "SAFShortcut" Then
 							Codes = Codes & "N'" & Replace(Convert.ToString(.Fields("REALSAFIndex").Value), "'", "''") & "',"
 						Else

@@ -145,8 +145,9 @@ Public Class XMLImport
                     'WinRAR Comment for charset
                     RChars = Mid(RChars, 4)
 
-                    ' vZip is cleared first so that a non-numeric code page falls through to the
-                    ' OEM code page of the current culture.
+                    ' vZip is closed and cleared first so that a non-numeric code page falls
+                    ' through to the OEM code page of the current culture.
+                    vZip.Dispose()
                     vZip = Nothing
                     If Integer.TryParse(RChars, RCharset) Then
                         vZip = New Ionic.Zip.ZipFile(FileName, System.Text.Encoding.GetEncoding(RCharset))
@@ -533,6 +534,8 @@ ImportExit:
         g_ADOConn = Nothing
         g_Exclusions = Nothing
         g_ADOMaster = Nothing
+        ' Closes the archive file.
+        vZip.Dispose()
         vZip = Nothing
         Err.Clear()
 

@@ -244,6 +244,8 @@ ErrHandler:
 		
 		Do While Not mADORSet.EOF
             strTitle = ""
+            ' Each row looks up its own database record; a row without one has none.
+            obj = Nothing
             ' If an error occurs while the row's item is being created, this message becomes
             ' LoadError. Once the item exists the message is cleared, so later errors end the load
             ' without one.
@@ -288,7 +290,7 @@ ErrHandler:
                     End If
 
                     ' Among these tables, only macros look up the database row. The others leave
-                    ' obj as it was.
+                    ' obj empty.
                     If IsDbNull(mADORSet.Fields("_ID").Value) = False Then
                         'Needed for macros
                         If mTableName = "SAFMacro" Then
@@ -384,11 +386,11 @@ ErrHandler:
 
                     End If
 
+ContinueRpt:
                     On Error GoTo ErrHandler
 
                 End If
 
-ContinueRpt:
             Next i
 
             ' The status column is the last one: index n for ordinary tables, and n + 2 for

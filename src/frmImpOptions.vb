@@ -38,8 +38,9 @@ Friend Class frmImpOptions
 		Dim RecordCounter As Integer
 		
 		mCanceled = False
-		' Under Resume Next a failing row does not stop the loop, and the form still closes.
-		On Error Resume Next
+		' A row that cannot be written back closes the form as canceled, so the caller does not
+		' go on as if the edits were saved.
+		On Error GoTo cmdOK_Error
 		
 		dgrImpRecords.UpdateData()
 		For RecordCounter = 0 To dgrImpRecords.Array.UpperBound(1)
@@ -53,7 +54,11 @@ Friend Class frmImpOptions
 		Next RecordCounter
 		
 		Me.Close()
+		Exit Sub
 
+cmdOK_Error:
+		mCanceled = True
+		Me.Close()
 	End Sub
 	
 	Private Sub frmImpOptions_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
@@ -94,8 +99,8 @@ Friend Class frmImpOptions
         Next newField
 
         ' Reads from the first record whatever position the caller left; the bookmarks stored here
-        ' let OK find each record again.
-        mADORSet.MoveFirst()
+        ' let OK find each record again. An empty set leaves the grid without rows.
+        If mADORSet.RecordCount > 0 Then mADORSet.MoveFirst()
         RecordCounter = 0
         Do While Not mADORSet.EOF
             XArray.Value(RecordCounter, 0) = mADORSet.Bookmark
@@ -111,6 +116,8 @@ Friend Class frmImpOptions
         Exit Sub
 
 frmImpOptions_Load_Error:
-
+        ' A set that cannot be listed (a missing field) closes the form as canceled.
+        mCanceled = True
+        Me.Close()
     End Sub
 End Class

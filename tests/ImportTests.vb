@@ -70,28 +70,42 @@ Public Class ImportTests
 
     ''' <summary>
     ''' The options dialog (frmImpOptions) opens for statements even in NoUI mode: frmImpList's OK
-    ''' shows it modally. The test answers it, renaming the first statement in its grid.
+    ''' shows it modally. The test answers it, renaming the first statement in its grid. A name
+    ''' that the table cannot hold, or a table without one of the dialog's fields, cancels the
+    ''' import; with nothing selected the dialog is empty and the import goes on.
     ''' </summary>
     <Fact>
     Public Sub StatementsAreImportedWithTheirAccountCategoriesThroughTheOptionsDialog()
         ' EQUITY is in no statement: only the categories imported first bring it.
         Sql(One, "INSERT INTO BRAccountCat (ID, Code, Name, DXCode) VALUES (4, 'EQUITY', 'Equity', 'ACC-EQUITY')")
         H.Export(One, "XMLExport", "BQStatement", {1, 2}, H.WinPath("statements.xml"))
+        Sql(One, "INSERT INTO SAFUserOption (IDSAFUser, Category, Name, OptValue) VALUES (0, 'XMLExportExclusion', 'BQStatement.Code', '1')")
+        H.Export(One, "XMLExport", "BQStatement", {1, 2}, H.WinPath("nocode.xml"))
         Sql(Two, "DELETE FROM BQStatementRow; DELETE FROM BQStatement; DELETE FROM BRAccountCat WHERE ID=1")
         Dim dialogs As New List(Of String)
+        Dim newName As String = Nothing
         Using timer As New Timer With {.Interval = 50}
             AddHandler timer.Tick,
                 Sub()
                     Dim options = Application.OpenForms.OfType(Of frmImpOptions)().FirstOrDefault()
                     If options Is Nothing OrElse Not options.Visible Then Return
                     dialogs.Add(options.Text)
-                    options.dgrImpRecords.Array.Value(0, 3) = "Balance (edited)"
+                    If newName IsNot Nothing Then options.dgrImpRecords.Array.Value(0, 3) = newName
                     options.cmdOK.PerformClick()
                 End Sub
             timer.Start()
+            newName = New String("x"c, 61)
+            Assert.Null(H.Import(Two, "XMLImport", H.WinPath("statements.xml"), "NoUI=1"))
+            newName = Nothing
+            Assert.Null(H.Import(Two, "XMLImport", H.WinPath("nocode.xml"), "NoUI=1"))
+            Assert.Empty(Rows(Two, "SELECT ID FROM BQStatement"))
+            newName = "Balance (edited)"
+            Assert.Equal(CObj(True), H.Import(Two, "XMLImport", H.WinPath("statements.xml"), "NoUI=1"))
+            newName = Nothing
             Assert.Equal(CObj(True), H.Import(Two, "XMLImport", H.WinPath("statements.xml"), "NoUI=1"))
         End Using
-        Assert.Equal({"Import - Statements"}, dialogs)
+        ' The dialog without the Code field closed itself.
+        Assert.Equal({"Import - Statements", "Import - Statements", "Import - Statements"}, dialogs)
         Assert.Equal({"STM-BAL|Balance (edited)", "STM-PL|Profit and loss"}, Rows(Two, "SELECT DXCode, Name FROM BQStatement ORDER BY DXCode"))
         ' ASSETS came back under a new ID, and the statement's row points at it.
         Assert.Equal({"ACC-ASSETS|4", "ACC-EQUITY|5", "ACC-INCOME|3", "ACC-LIAB|2"}, Rows(Two, "SELECT DXCode, ID FROM BRAccountCat ORDER BY DXCode"))
@@ -156,8 +170,8 @@ Public Class ImportTests
 
     <Fact>
     Public Sub ShortcutModeRestoresShortcutsAndRefusesAnyOtherMaster()
-        ' Units has no saved user settings.
-        Sql(One, "INSERT INTO SAFShortcut (ID,IDSAFTree,Name,SAFIndex,SAFType) VALUES (3,2,'Units','{B0000000-0000-0000-0000-000000000003}','GRUnit')")
+        ' Units has no saved user settings; the filter line of its comment is its last line.
+        Sql(One, "INSERT INTO SAFShortcut (ID,IDSAFTree,Name,SAFIndex,SAFType,Comments) VALUES (3,2,'Units','{B0000000-0000-0000-0000-000000000003}','GRUnit','Unit list' || char(13,10) || 'Kg only (filter)')")
         H.Export(One, "XMLExport", "SAFShortcut", {1, 2, 3}, H.WinPath("shortcuts.xml"))
         H.Export(One, "XMLExport", "SAFTree", {2}, H.WinPath("tree.xml"))
         Sql(Two, "DELETE FROM SAFUDefault; DELETE FROM SAFShortcut")
@@ -167,6 +181,8 @@ Public Class ImportTests
         ' The same indexes, in their folders, with the user's layout.
         Assert.Equal({"2|Articles|{B0000000-0000-0000-0000-000000000001}", "3|Invoices|{B0000000-0000-0000-0000-000000000002}", "2|Units|{B0000000-0000-0000-0000-000000000003}"},
                      Rows(Two, "SELECT IDSAFTree, Name, SAFIndex FROM SAFShortcut ORDER BY Name"))
+        ' The comments lose their filter lines.
+        Assert.Equal({"All articles", "Sales invoices" & vbCr, "Unit list" & vbCr}, Rows(Two, "SELECT Comments FROM SAFShortcut ORDER BY Name"))
         Assert.Equal({"Articles|1|10|10|640|480|My articles|Grid", "Invoices|1|20|20|800|600||List", "Units|1|0|0|0|0||"},
                      Rows(Two, "SELECT S.Name, IDSAFUser, XLeft, XTop, Width, Height, D.Comments, Layout FROM SAFUDefault D JOIN SAFShortcut S ON S.ID=D.IDSAFShortcut ORDER BY S.Name"))
 
@@ -278,6 +294,71 @@ Public Class ImportTests
             Assert.Equal(If(i Mod 2 = 0, 1000 + i, 0), rs.Fields("_ID").Value)
             rs.MoveNext()
         Next
+
+        ' A type outside the lists is matched by its SAFIndex column.
+        file = Path.Combine(H.Folder, "SAFMOption.xml")
+        SaveTable(file, {("_ID", ADODB.DataTypeEnum.adInteger), ("SAFIndex", ADODB.DataTypeEnum.adVarWChar)}, {7, "{6B29FC40-CA47-1067-B31D-00DD010662DA}"}, {7, "{00000000-0000-0000-0000-000000000000}"})
+        proxy = mdlGlobal.GetADOProxy("SAFMOption")
+        proxy.XMLLoad(file)
+        Assert.True(proxy.ScanExisting("SAFMOption", True))
+        rs = proxy.GetADOSet()
+        rs.MoveFirst()
+        Assert.Equal(1, rs.Fields("_ID").Value)
+        rs.MoveNext()
+        Assert.Equal(0, rs.Fields("_ID").Value)
+        mdlGlobal.g_SAFServer = Nothing
+    End Sub
+
+    ''' <summary>
+    ''' The selection window (without NoUI) shows a report's database save date only for a report
+    ''' that the database has. Cancel ends the import.
+    ''' </summary>
+    <Fact>
+    Public Sub TheReportListShowsTheDatabaseSaveDateOfEachReportsOwnRecord()
+        H.Export(One, "XMLExport", "GRReport", {1, 2}, H.WinPath("rep.xml"))
+        Sql(Two, "DELETE FROM GRReport WHERE ID=2")
+        Dim listed As New List(Of String)
+        Using timer As New Timer With {.Interval = 50}
+            AddHandler timer.Tick,
+                Sub()
+                    Dim list = Application.OpenForms.OfType(Of frmImpList)().FirstOrDefault()
+                    If list Is Nothing OrElse Not list.Visible OrElse listed.Count > 0 Then Return
+                    Dim saveDate = list.lvwImpList.Columns("SaveDate").Index
+                    For Each item As ListViewItem In list.lvwImpList.Items
+                        listed.Add(item.Text & "|" & item.SubItems(saveDate).Text)
+                    Next
+                    list.cmdCancel.PerformClick()
+                End Sub
+            timer.Start()
+            Assert.Null(H.Import(Two, "XMLImport", H.WinPath("rep.xml")))
+        End Using
+        Assert.Equal({"Invoice form|2024-02-01 10:00:00", "Article list|"}, listed)
+    End Sub
+
+    ''' <summary>
+    ''' A consignment row that links to an order of the same file finds the order by its GUID,
+    ''' wherever the cursors of the header and order tables stand, and an order already imported
+    ''' is not imported again: the link gets the ID it was imported under.
+    ''' </summary>
+    <Fact>
+    Public Sub ALinkedOrderIsFoundByItsGUIDAndImportedOnce()
+        Dim order = "{3F2504E0-4F89-11D3-9A0C-0305E82C3307}"
+        SaveTable(Path.Combine(H.Folder, "GDocument.xml"), {("ID", ADODB.DataTypeEnum.adInteger), ("_ImpMaster", ADODB.DataTypeEnum.adBoolean), ("DocGUID", ADODB.DataTypeEnum.adGUID)},
+                  {5, True, "{3F2504E0-4F89-11D3-9A0C-0305E82C3305}"}, {7, True, order})
+        SaveTable(Path.Combine(H.Folder, "SDOrder.xml"), {("ID", ADODB.DataTypeEnum.adInteger), ("_ID", ADODB.DataTypeEnum.adInteger), ("DocGUID", ADODB.DataTypeEnum.adGUID)},
+                  {5, 40, "{3F2504E0-4F89-11D3-9A0C-0305E82C3305}"}, {7, 42, order})
+        mdlGlobal.g_SAFServer = Two
+        mdlGlobal.g_ADOProxies = New Dictionary(Of String, ADOProxy)(StringComparer.OrdinalIgnoreCase)
+        mdlGlobal.g_ImpMessages = ""
+        mdlGlobal.g_ImportedDocIDs = ",7,"
+        Dim headers = mdlGlobal.GetADOProxy("GDocument"), orders = mdlGlobal.GetADOProxy("SDOrder")
+        headers.XMLLoad(Path.Combine(H.Folder, "GDocument.xml"))
+        orders.XMLLoad(Path.Combine(H.Folder, "SDOrder.xml"))
+        ' The headers' cursor past the last row, the orders' on the other order.
+        headers.GetADOSet().Find("ID=0")
+        Assert.True(headers.Is_ImpMaster("DocGUID='" & order & "'"))
+        Assert.Equal(42, orders.ImportLink(Two.SAFConnect, "IDSOURCEDOC", order, "SDConsignmD", "", 0, ""))
+        Assert.Equal("", mdlGlobal.g_ImpMessages)
         mdlGlobal.g_SAFServer = Nothing
     End Sub
 
