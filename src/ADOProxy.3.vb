@@ -66,10 +66,7 @@ SkipSetCurs:
 	            ''retrieve the LinkFName Field Value
 	            LinkValue = Me.me_ADOSet.Fields(LinkFName).Value
 	        ElseIf ADOProxyErrors.apeUserAbort = ExportLink Then
-	            ' PopState clears Err, whose Description carries the reason for the abort.
-	            Dim AbortReason As String = Err.Description
-	            Call PopState()
-	            Err.Description = AbortReason
+	            Call PopStateAfterAbort()
 	            Exit Function
 	        End If
 	    End If

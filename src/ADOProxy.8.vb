@@ -351,6 +351,15 @@ L0:
   End Function
 
 
+  ' PopState for a user abort. PopState's On Error clears Err, whose Description carries the
+  ' reason for the abort, so the reason is kept across the call; this Sub has no On Error itself.
+  Private Sub PopStateAfterAbort()
+    Dim AbortReason As String = Err.Description
+    PopState()
+    Err.Description = AbortReason
+  End Sub
+
+
   Public Sub Destroy()
 
     If Not (Me.me_ADOSet Is Nothing) Then
@@ -507,10 +516,7 @@ L0:
             Exit While
           Case ADOProxyErrors.apeNeedRescan : Me.me_Rescan = True
           Case ADOProxyErrors.apeUserAbort
-            ' PopState clears Err, whose Description carries the reason for the abort.
-            Dim AbortReason As String = Err.Description
-            Call Me.PopState()
-            Err.Description = AbortReason
+            Call Me.PopStateAfterAbort()
             GoTo L2
         End Select
 

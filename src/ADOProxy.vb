@@ -328,10 +328,7 @@ err_:
 								me_Rescan = True
 								'27
 							Case ADOProxyErrors.apeUserAbort
-								' PopState clears Err, whose Description carries the reason for the abort.
-								Dim AbortReason As String = Err.Description
-								PopState()
-								Err.Description = AbortReason
+								PopStateAfterAbort()
 								Exit Function
 								' К несчастью, пришлось поступиться №156
 							Case ADOProxyErrors.apeNoError
