@@ -2,9 +2,9 @@ Option Compare Text
 Option Explicit On
 
 Imports ADODB
-Imports Mellaria.SAF.SAFServFunctions
+Imports Mellaria.SAF.ServFunctions
 Imports Mellaria.SAF.SAFTypeLibNET
-Imports Mellaria.SAF.SAFVB6Helper
+Imports Mellaria.SAF.VB6Helper
 
 Partial Friend Class ADOProxy
 
