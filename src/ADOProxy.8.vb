@@ -372,7 +372,7 @@ L0:
   End Sub
 
 
-  Private Sub Class_Terminate_Renamed()
+  Private Sub Class_Terminate()
 
     Me.me_FieldMap = Nothing
 

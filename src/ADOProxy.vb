@@ -210,7 +210,7 @@ err_:
 		g_ADOMaster.RegisterTable(TableType, me_ADOSet.RecordCount, TableName, Master, DocMaster)
 	End Function
 
-	Public Function SaveToFile(ByVal FileName As String, ByVal FieldName As String, Optional ByVal WriteMode As SAFServFunctions.ReadMode = 0) As ADOProxyErrors
+	Public Function SaveToFile(ByVal FileName As String, ByVal FieldName As String, Optional ByVal WriteMode As SAFServFunctions.ReadMode = SAFServFunctions.ReadMode.apeNormalMode) As ADOProxyErrors
 		'1
 		SaveToFile = ADOProxyErrors.apeNoError
 
@@ -257,7 +257,7 @@ err_:
 		me_ADOSet = Nothing
 		'13
 		me_ADOFields = Nothing
-		g_ImpMessages = g_ImpMessages & vbCrLf & g_SAFServer.Translate("Err_XMLFileOpen", CType(2, SAFLanguageEnum), CType(1, SAFLanguageEnum)) & vbCrLf & vbTab & " - " & FileName & vbCrLf
+		g_ImpMessages = g_ImpMessages & vbCrLf & g_SAFServer.Translate("Err_XMLFileOpen", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & vbCrLf & vbTab & " - " & FileName & vbCrLf
 	End Function
 	Public Function RecCount() As Integer
 		' Количество записей в проксируемом наборе

@@ -511,9 +511,9 @@ PROC_MUSTEND:
         End If
         ' Collected export messages are appended to the log with a header line, and only when
         ' a log file is configured.
-        If Convert.ToString(ParamsValue(me_Properties, CStr("General"), CStr("LogFile"))) <> "" Then
+        If Convert.ToString(ParamsValue(me_Properties, "General", "LogFile")) <> "" Then
             If Trim(g_ExpMessages) <> "" Then
-                Dim sw As New StreamWriter(Convert.ToString(ParamsValue(me_Properties, CStr("General"), CStr("LogFile"))), True)
+                Dim sw As New StreamWriter(Convert.ToString(ParamsValue(me_Properties, "General", "LogFile")), True)
                 sw.Write(vbCrLf + "****** Errors " & CStr(Today) & " " & CStr(TimeOfDay) & " ******" + vbCrLf & Convert.ToString(g_ExpMessages))
                 sw.Close()
             End If
@@ -607,7 +607,7 @@ PROC_MUSTEND:
         ParamsValue(me_Properties, "ErrResponse") = "Ask"
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         me_Properties = Nothing
     End Sub
 

@@ -242,7 +242,7 @@ Public Class XMLImport
 
         'see if the setting for new or existing Lot record was made
         If g_ReverseDocImport Then
-            g_NewLotRecord = CBool(me_SAFConnect.GetUserOption(0, "PDReceiptD", "NewLotRecord", CInt(0), False))
+            g_NewLotRecord = CBool(me_SAFConnect.GetUserOption(0, "PDReceiptD", "NewLotRecord", 0, False))
 
             g_DictDRStockReserve = New Dictionary(Of String, String)
         End If
@@ -579,7 +579,7 @@ ImportExit:
         Init()
     End Sub
 
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
 
         me_Properties = Nothing
 

@@ -144,7 +144,7 @@ Friend Class frmImpList
 		End If
 		
 		' This is the only place that clears the flag, which starts as True in
-		' Form_Initialize_Renamed. Closing the window any other way therefore reports Canceled.
+		' Form_Initialize. Closing the window any other way therefore reports Canceled.
 		mCanceled = False
 		Me.Close()
 		Exit Sub
@@ -165,7 +165,7 @@ ErrHandler:
             Me.Close()
         End If
     End Sub
-    Private Sub Form_Initialize_Renamed()
+    Private Sub Form_Initialize()
 		mCanceled = True
         mFieldsColl = New List(Of String)
 	End Sub
