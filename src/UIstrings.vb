@@ -511,13 +511,13 @@ Public Function SStr(sID As safStrings, ParamArray Params() As Object) As String
 Dim retval As String
 Dim i As Integer
 Dim ps() As String
-Dim p2 As Integer
+Dim iLast As Integer
 
 retval = ""
 
 ' The bounds are strict: str_First (0), str_Last and any value outside the enum return an empty
 ' string.
-If sID > 0 And sID < safStrings.str_Last Then
+If sID > safStrings.str_First And sID < safStrings.str_Last Then
 
     ' A SAFLang outside 3 to 5 reads no column, so the English fallback below supplies the text.
     If SAFServFunctions.SAFLang >= 3 And SAFServFunctions.SAFLang <= 5 Then retval = strArray(sID, SAFServFunctions.SAFLang)
@@ -534,11 +534,11 @@ If sID > 0 And sID < safStrings.str_Last Then
         ' The result is "Data type: Invoices", a line break, then "Record count: 12".
         ps = Split(retval, "%s", , vbTextCompare)
         retval = ""
-        p2 = UBound(Params)
+        iLast = UBound(Params)
         ' The loop runs to the longer of the two lists. Extra parameters are appended after the
         ' last piece, and extra placeholders disappear.
-        If UBound(ps) > p2 Then p2 = UBound(ps)
-        For i = 0 To p2
+        If UBound(ps) > iLast Then iLast = UBound(ps)
+        For i = 0 To iLast
             If i <= UBound(ps) Then retval = retval & ps(i)
             ' Convert.ToString turns Nothing into an empty string and formats numbers with the
             ' current culture.

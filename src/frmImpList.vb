@@ -88,22 +88,22 @@ Friend Class frmImpList
                 ' lets a row that lies before the previous match still be found.
                 mADORSet.MoveFirst()
                 If mTableName = "GDocument" Or mTableName = "GDContract" Then
-                    mADORSet.Find(("DocGUID='" & objItm.Name & "'"))
+                    mADORSet.Find("DocGUID='" & objItm.Name & "'")
                 ElseIf mTableName = "GRFilter" Then
                     ' Item keys outside the document tables carry a one-character prefix added in
                     ' Init, so Mid(…, 2) strips it before the lookup. Single quotes are doubled so
                     ' that a key containing one still forms a valid Find criterion.
-                    mADORSet.Find(("SAFIndex='" & Replace(Mid(objItm.Name, 2), "'", "''", Compare:=CompareMethod.Text) & "'"))
+                    mADORSet.Find("SAFIndex='" & Replace(Mid(objItm.Name, 2), "'", "''", Compare:=CompareMethod.Text) & "'")
                 ElseIf mTableName = "GRArtCompletion" Or mTableName = "MRBOM" Then
-                    mADORSet.Find(("DXCGRArticle='" & Replace(Mid(objItm.Name, 2), "'", "''", Compare:=CompareMethod.Text) & "'"))
+                    mADORSet.Find("DXCGRArticle='" & Replace(Mid(objItm.Name, 2), "'", "''", Compare:=CompareMethod.Text) & "'")
                 ElseIf mTableName = "SAFShortCut" Or mTableName = "SAFTree" Or mTableName = "SAFOptionList" Then
                     If Mode = "SAFShortcut" Then
-                        mADORSet.Find(("REALSAFIndex='" & Replace(Mid(objItm.Name, 2), "'", "''", Compare:=CompareMethod.Text) & "'"))
+                        mADORSet.Find("REALSAFIndex='" & Replace(Mid(objItm.Name, 2), "'", "''", Compare:=CompareMethod.Text) & "'")
                     Else
-                        mADORSet.Find(("SAFIndex='" & Replace(Mid(objItm.Name, 2), "'", "''", Compare:=CompareMethod.Text) & "'"))
+                        mADORSet.Find("SAFIndex='" & Replace(Mid(objItm.Name, 2), "'", "''", Compare:=CompareMethod.Text) & "'")
                     End If
                 Else
-                    mADORSet.Find(("DXCode='" & Replace(Mid(objItm.Name, 2), "'", "''", Compare:=CompareMethod.Text) & "'"))
+                    mADORSet.Find("DXCode='" & Replace(Mid(objItm.Name, 2), "'", "''", Compare:=CompareMethod.Text) & "'")
                 End If
                 ' A failed Find leaves the cursor past the end. The flag is only set when a
                 ' matching row was actually reached.
@@ -126,7 +126,7 @@ Friend Class frmImpList
 			mADORSet.Filter = "_ImpMaster=TRUE"
             impOptFrm = New frmImpOptions
             impOptFrm.ADORSet = mADORSet
-            impOptFrm.Text = ("Import - " & mSAFServer.Translate(mTableName, SAFLanguageEnum.SAFLangScript, SAFLanguageEnum.SAFLangCurrent))
+            impOptFrm.Text = "Import - " & mSAFServer.Translate(mTableName, SAFLanguageEnum.SAFLangScript, SAFLanguageEnum.SAFLangCurrent)
             impOptFrm.ShowDialog()
 
 			If impOptFrm.Canceled = True Then
@@ -161,7 +161,7 @@ ErrHandler:
 	Private Sub frmImpList_Activated(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles Me.Activated
         ' Init can run before the form is displayed. A load error recorded then closes the form
         ' the first time it is activated.
-        If mLoadError <> ("") And Me.Visible = True Then
+        If mLoadError <> "" And Me.Visible = True Then
             Me.Close()
         End If
     End Sub
@@ -567,10 +567,10 @@ ErrHandler:
 	
 	Private Sub lvwImpList_ColumnClick(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.ColumnClickEventArgs) Handles lvwImpList.ColumnClick
         ' Sort errors are ignored, and the list keeps its current order.
-        On Error GoTo ExitLoadError
+        On Error GoTo ExitColumnClick
         lvwImpList.ListViewItemSorter = New ListViewComparer(eventArgs.Column)
         lvwImpList.Sorting = SortOrder.Ascending
-ExitLoadError:
+ExitColumnClick:
     End Sub
 	
 	Private Sub lvwImpList_Enter(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles lvwImpList.Enter
@@ -578,7 +578,7 @@ ExitLoadError:
         optSelCustom.Checked = True
         Call SetOKButtonState()
     End Sub
-	Private Sub lvwImpList_ItemClick(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles lvwImpList.SelectedIndexChanged
+	Private Sub lvwImpList_SelectedIndexChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles lvwImpList.SelectedIndexChanged
         Call SetOKButtonState()
     End Sub
 	
@@ -701,7 +701,7 @@ ExitLoadError:
     End Sub
 	
 	Private Sub TranslateCaptions()
-        Me.Text = ("Import - " & mSAFServer.Translate(mTableName, SAFLanguageEnum.SAFLangScript, SAFLanguageEnum.SAFLangCurrent))
+        Me.Text = "Import - " & mSAFServer.Translate(mTableName, SAFLanguageEnum.SAFLangScript, SAFLanguageEnum.SAFLangCurrent)
 		cmdOK.Text = SStr(safStrings.str_cmdOK)
 		cmdCancel.Text = SStr(safStrings.str_cmdCancel)
 		

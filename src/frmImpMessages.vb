@@ -23,7 +23,7 @@ Friend Class frmImpMessages
             ' a new block.
             Dim sw As New System.IO.StreamWriter(FileDialog1.fileName, True)
             ' The leading CR LF starts the header on a fresh line after any existing text.
-            sw.Write("" + Chr(13) + Chr(10) + "****** Errors " + CStr(Today) + " " + CStr(TimeOfDay) + " ******" + Chr(13) + Chr(10) + Convert.ToString(txtMessages.Text))
+            sw.Write("" + Chr(13) + Chr(10) + "****** Errors " + CStr(Today) + " " + CStr(TimeOfDay) + " ******" + Chr(13) + Chr(10) + txtMessages.Text)
             sw.Close()
         End If
 

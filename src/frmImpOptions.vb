@@ -62,7 +62,7 @@ cmdOK_Error:
 	End Sub
 	
 	Private Sub frmImpOptions_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
-		Dim newField As ADODB.Field
+		Dim ADOField As ADODB.Field
 		Dim RecordCounter As Integer
 		Dim XArray As New SAFGrid.SGXArray
         On Error GoTo frmImpOptions_Load_Error
@@ -92,11 +92,11 @@ cmdOK_Error:
         End With
         ' Columns start hidden and only those present in the record set are shown; Option Compare
         ' Text makes the name match case-insensitive.
-        For Each newField In mADORSet.Fields
-            If (newField.Name = "Code") OrElse (newField.Name = "DXCode") OrElse (newField.Name = "Name") Then
-                dgrImpRecords.Columns(newField.Name).Visible = True
+        For Each ADOField In mADORSet.Fields
+            If (ADOField.Name = "Code") OrElse (ADOField.Name = "DXCode") OrElse (ADOField.Name = "Name") Then
+                dgrImpRecords.Columns(ADOField.Name).Visible = True
             End If
-        Next newField
+        Next ADOField
 
         ' Reads from the first record whatever position the caller left; the bookmarks stored here
         ' let OK find each record again. An empty set leaves the grid without rows.
