@@ -18,13 +18,12 @@ Partial Friend Class ADOProxy
     Dim LastBkmark As Object
     Dim LastTreeFilter As String
     Dim LastFilter As String
-    Dim rPropList As ADOProxy
-    Dim ADORSet As ADODB.Recordset
+    Dim RecProxy As ADOProxy
     Dim ImpList As Mellaria.SAF.SAFImpExpNET.frmImpList
     Dim NewRec As Boolean
     Dim NoDups As Boolean
     Dim LastFil As String = ""
-    Dim LFil As Object = Nothing
+    Dim LastFilBookmark As Object = Nothing
 
     ImportRSet = ADOProxyErrors.apeNoError
 
@@ -127,8 +126,7 @@ Partial Friend Class ADOProxy
       End If
     End If
 
-    ADORSet = me_ADOSet
-    With ADORSet
+    With me_ADOSet
       If ADOSetFilter = "" Then
         ' A top-level call walks only master rows and forces no duplicates and no new records.
         ' Calls with a filter take both flags from the caller.
@@ -149,7 +147,7 @@ Partial Friend Class ADOProxy
         ' at the end.
         If Len(CStr(.Filter)) > 2 Then
           LastFil = CStr(.Filter)
-          LFil = .Bookmark
+          LastFilBookmark = .Bookmark
         End If
 
         .Filter = ADOSetFilter
@@ -161,8 +159,8 @@ Partial Friend Class ADOProxy
       ' call returns apeNoError.
       If .RecordCount = 0 Then
         .Filter = LastFil
-        If Not IsNothing(LFil) Then
-          .Bookmark = LFil
+        If Not IsNothing(LastFilBookmark) Then
+          .Bookmark = LastFilBookmark
         End If
         Exit Function
       End If
@@ -191,16 +189,16 @@ Partial Friend Class ADOProxy
           ' External references are never imported. A master document whose ID already appears
           ' in the comma-wrapped g_ImportedDocIDs is skipped.
           If UCase(CStr(.Fields("RefType").Value)) <> "EXTERNAL" And Not (CBool(GetADOField("_ImpMaster")) And InStr(1, g_ImportedDocIDs, "," & CStr(GetADOField("ID")) & ",", CompareMethod.Text) <> 0) Then
-            rPropList = GetADOProxy(CStr(.Fields("RefType").Value))
+            RecProxy = GetADOProxy(CStr(.Fields("RefType").Value))
             ' Each document type gets its own proxy, and the record is matched by DocGUID.
-            If rPropList.ImportRecord("DocGUID='" & CStr(GetADOField("DocGUID")) & "'", NoDups, NewRec, , True) = False Then
+            If RecProxy.ImportRecord("DocGUID='" & CStr(GetADOField("DocGUID")) & "'", NoDups, NewRec, , True) = False Then
               g_ImpMessages = g_ImpMessages & gImpRecError & " [" & me_SAFType & vbTab & CStr(GetADOField("RefType")) & ": " & CStr(GetADOField("SourceDocNo")) & "]" & vbCrLf
             End If
           End If
         Else
           If me_SAFType = "GDContract" Then
-            rPropList = GetADOProxy(me_SAFType)
-            If rPropList.ImportRecord("DOCGUID='" & CStr(GetADOField("DOCGUID")) & "'", NoDups, NewRec, , False, ImportLinksOnly, Mode) = False Then
+            RecProxy = GetADOProxy(me_SAFType)
+            If RecProxy.ImportRecord("DOCGUID='" & CStr(GetADOField("DOCGUID")) & "'", NoDups, NewRec, , False, ImportLinksOnly, Mode) = False Then
               g_ImpMessages = g_ImpMessages & If(Trim(gImpRecError) = "", me_SAFType & vbTab & " ID: " & CStr(If(IsDBNull(.Fields("DOCGUID").Value), "NULL", .Fields("DOCGUID").Value)), gImpRecError) & vbCrLf
             End If
           Else
@@ -223,15 +221,15 @@ Partial Friend Class ADOProxy
                 End If
 
               Else
-                rPropList = GetADOProxy(me_SAFType)
+                RecProxy = GetADOProxy(me_SAFType)
                 ' The ID goes into the criteria unquoted, so it must be numeric.
-                If rPropList.ImportRecord("ID=" & CStr(GetADOField("ID")), NoDups, NewRec, , False, ImportLinksOnly, Mode) = False Then
+                If RecProxy.ImportRecord("ID=" & CStr(GetADOField("ID")), NoDups, NewRec, , False, ImportLinksOnly, Mode) = False Then
                   g_ImpMessages = g_ImpMessages & If(Trim(gImpRecError) = "", me_SAFType & vbTab & " ID: " & CStr(If(IsDBNull(.Fields("ID").Value), "NULL", .Fields("ID").Value)), gImpRecError) & vbCrLf
                 End If
               End If
 
             Else
-              rPropList = GetADOProxy(me_SAFType)
+              RecProxy = GetADOProxy(me_SAFType)
 
               If me_SAFType = "GRFilter" OrElse me_SAFType = "SAFShortcut" OrElse me_SAFType = "SAFTree" Then
                 If me_SAFType = "SAFTree" And CBool(GetADOField("_ImpMaster")) And InStr(mImportedSAFTreeIDs, "," & CStr(.Fields("ID").Value) & ",", CompareMethod.Text) <> 0 Then
@@ -303,7 +301,7 @@ Partial Friend Class ADOProxy
                   End If
 
                   ' Quotes in the key are doubled, so it's becomes 'it''s' in the criteria.
-                  If rPropList.ImportRecord(SeekField(me_SAFType) & "='" & Replace(CStr(GetADOField(SeekField(me_SAFType, Mode))), "'", "''") & "'", NoDups, NewRec, , False, , Mode) = False Then
+                  If RecProxy.ImportRecord(SeekField(me_SAFType) & "='" & Replace(CStr(GetADOField(SeekField(me_SAFType, Mode))), "'", "''") & "'", NoDups, NewRec, , False, , Mode) = False Then
                     g_ImpMessages = g_ImpMessages & gImpRecError & " [" & me_SAFType & vbTab & " " & SeekField(me_SAFType) & ": " & CStr(GetADOField(SeekField(me_SAFType, Mode))) & "]" & vbCrLf
                   End If
 
@@ -311,7 +309,7 @@ Partial Friend Class ADOProxy
 
               Else
 
-                If rPropList.ImportRecord(SeekField(me_SAFType) & "='" & Replace(CStr(GetADOField(SeekField(me_SAFType, Mode))), "'", "''") & "'", NoDups, NewRec, , False, ImportLinksOnly, Mode) = False Then
+                If RecProxy.ImportRecord(SeekField(me_SAFType) & "='" & Replace(CStr(GetADOField(SeekField(me_SAFType, Mode))), "'", "''") & "'", NoDups, NewRec, , False, ImportLinksOnly, Mode) = False Then
                   g_ImpMessages = g_ImpMessages & gImpRecError & " [" & me_SAFType & vbTab & " " & SeekField(me_SAFType) & ": " & CStr(GetADOField(SeekField(me_SAFType, Mode))) & "]" & vbCrLf
                   ' mCancelImport ends the whole loop after the failure has been logged.
                   If mCancelImport Then
@@ -336,8 +334,8 @@ Partial Friend Class ADOProxy
       Loop
 
       .Filter = LastFil
-      If Not IsNothing(LFil) Then
-        .Bookmark = LFil
+      If Not IsNothing(LastFilBookmark) Then
+        .Bookmark = LastFilBookmark
       End If
 
     End With

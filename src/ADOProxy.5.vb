@@ -14,9 +14,7 @@ Partial Friend Class ADOProxy
 		Dim i As Integer, n As Integer, x As Integer, cl As Integer
 		Dim ls As ISAFConnect
 		Dim ss As String, sf As String
-		Dim ct As Integer
 		Dim s As String
-		Dim sqlt As SAFDataType
 		Dim ov As Object = Nothing
 		Dim xobj As ISAFObject
 		Dim sn As String
@@ -30,7 +28,7 @@ Partial Friend Class ADOProxy
 		Dim fupd As Boolean
 		Dim cinv As Boolean
 		Dim lInit As Boolean, lByCode As Boolean
-		Dim lLinkFindOption As String = ""
+		Dim lLinkName As String = ""
 		Dim lParentName As String = ""
 
 		On Error GoTo Errors
@@ -140,8 +138,7 @@ Partial Friend Class ADOProxy
 			For Each f In fs
 				s = f.Name
 				ov = Nothing
-				sqlt = f.FType
-				Select Case sqlt
+				Select Case f.FType
 					Case SAFDataType.DT_LINK
 					Case Else
 						If s <> "ID" AndAlso s <> "IDREF" AndAlso s <> "IDPRIMARYKEY" AndAlso s <> "SYS_FLAGS" Then
@@ -176,8 +173,7 @@ Partial Friend Class ADOProxy
 										End If
 									ElseIf me_SAFType = "SAFScript" AndAlso s = "Script" Then
 										ps = GetADOProxy("SAFMOption")
-										ct = ps.ImportSAFMOption("Category='SCRIPTS.Internal' AND Name='" & Replace(Convert.ToString(GetADOField("Name", 0)), "'", "''") & "'")
-										If ct <> ADOProxyErrors.apeNoError Then GoTo Errors
+										If ps.ImportSAFMOption("Category='SCRIPTS.Internal' AND Name='" & Replace(Convert.ToString(GetADOField("Name", 0)), "'", "''") & "'") <> ADOProxyErrors.apeNoError Then GoTo Errors
 										ps = Nothing
 										ov = File2Bin(g_ADOMaster.FilePath & "\" & Convert.ToString(GetADOField("DXCode", 0)) & ".script", ReadMode.ReadTextMode)
 									ElseIf g_NewLotRecord AndAlso me_SAFType = "DRStockReserve" AndAlso s = "DXCode" AndAlso Left(gMasterInfo, 10) = "PDReceiptD" Then
@@ -280,8 +276,7 @@ End_if1:
 
 			For Each f In fs
 				s = f.Name
-				sqlt = f.FType
-				Select Case sqlt
+				Select Case f.FType
 					Case SAFDataType.DT_LINK
 					Case Else
 						If s = "SYS_FLAGS" OrElse s = "IDPRIMARYKEY" Then
@@ -294,17 +289,17 @@ End_if1:
 
 										If Left(s, 2) = "ID" Then
 											ov = GetADOField(s, 0)
-											lLinkFindOption = Mid(s, 3)
+											lLinkName = Mid(s, 3)
 										Else
 											ov = Nothing
-											lLinkFindOption = "Link_" & s
+											lLinkName = "Link_" & s
 										End If
 										If s = "IDGRObjectCatRow" AndAlso me_SAFType = "GDContractRow" Then
 											ov = GetADOField("DXCGRObjectCat", 0)
 											If Not IsNothing(ov) Then
 												If Convert.ToString(ov) <> "" Then
 													ps = GetADOProxy("GRObjectCat")
-													cl = ps.ImportLink(ls, "IDGRObjectCat", Convert.ToString(ov), me_SAFType, "DXCode", 0, "")
+													ps.ImportLink(ls, "IDGRObjectCat", Convert.ToString(ov), me_SAFType, "DXCode", 0, "")
 													ps = Nothing
 													ov = GetADOField(s, 0)
 												End If
@@ -387,7 +382,7 @@ End_if1:
 													g_DictDRStockReserve.Add(CStr(ov), ss)
 												End If
 												ps = GetADOProxy("DRStockReserve")
-												xobj.Field(s) = ps.ImportLink(ls, s, CStr(ov), me_SAFType, fs(lLinkFindOption).LinkProperty.Name, 0, Mode)
+												xobj.Field(s) = ps.ImportLink(ls, s, CStr(ov), me_SAFType, fs(lLinkName).LinkProperty.Name, 0, Mode)
 												ps = Nothing
 											Else
 												If g_ReverseDocImport AndAlso s = "IDGRCompany" Then
@@ -404,18 +399,17 @@ End_if3:
 													If Not (s = "IDFIRST" And Right(me_SAFType, 3) = "Row") Then
 														If me_SAFType = "GDocRel" Then
 															If s = "IDPREVDOC" Then
-																GoTo End_if4
+																GoTo Find_By_GUID
 															ElseIf s = "IDNEXTDOC" Then
-																GoTo End_if5
+																GoTo Find_By_GUID
 															End If
 														End If
-														If fs(lLinkFindOption).LinkProperty.Name = "IDRef" Then
-															GoTo End_if5
+														If fs(lLinkName).LinkProperty.Name = "IDRef" Then
+															GoTo Find_By_GUID
 														ElseIf s = "IDSourceDoc" Then
-															GoTo End_if5
+															GoTo Find_By_GUID
 														ElseIf me_SAFType = "GDContractRecord" AndAlso s = "IDGDContract" Then
-End_if4:
-End_if5:
+Find_By_GUID:
 															ov = GetADOField("GUID" & Mid(s, 3), 0)
 														Else
 															ov = GetADOField("DXC" & Mid(s, 3), 0)
@@ -423,8 +417,8 @@ End_if5:
 														If IsNothing(ov) OrElse IsDBNull(ov) OrElse Convert.ToString(ov) = "" Then
 															xobj.Field(s) = 0
 														Else
-															ps = GetADOProxy(fs(lLinkFindOption).LinkObject)
-															xobj.Field(s) = ps.ImportLink(ls, s, Convert.ToString(ov), me_SAFType, fs(lLinkFindOption).LinkProperty.Name, 0, Mode)
+															ps = GetADOProxy(fs(lLinkName).LinkObject)
+															xobj.Field(s) = ps.ImportLink(ls, s, Convert.ToString(ov), me_SAFType, fs(lLinkName).LinkProperty.Name, 0, Mode)
 															ps = Nothing
 														End If
 													End If
@@ -537,9 +531,7 @@ End_For2:
 		'IMPORT ALL LINKS
 		For Each f In fs
 			s = UCase(f.Name)
-			sqlt = f.FType
-
-			Select Case sqlt
+			Select Case f.FType
 				Case SAFDataType.DT_LINK
 					Select Case f.LinkAttributes
 						Case SLinkAttributeEnum.salPropertyFromObject, SLinkAttributeEnum.salPropertyFromList, SLinkAttributeEnum.salPropertyFromListRec
