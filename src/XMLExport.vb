@@ -19,7 +19,7 @@ Public Class XMLExport
     Private mMode As String
     Private WithEvents me_ADOProxy As ADOProxy
     Private WithEvents mZip As ZipFile
-    Dim g_ZipError As String
+    Dim mZipError As String
 
     Private WriteOnly Property ISAFImportExportNET_Callback() As ISAFCallback Implements ISAFImportExportNET.Callback
         Set(ByVal value As ISAFCallback)
@@ -69,15 +69,15 @@ Public Class XMLExport
         Dim saFilePath As String
         Dim safConnect As ISAFConnect
         Dim saZipObj As ZipEntry
-        Dim saPartName As String = ""
+        Dim saTempDir As String = ""
         Dim saMsg As String
         Dim saRecSet As ISAFObject
         Dim saErrorFlag As ADOProxy.ADOProxyErrors
         Dim saParentRecSet As ISAFObject
         Dim saServer As ISAFServer
         Dim saErrResponse As String
-        Dim saX1 As ADOProxy
-        Dim saX As ADOProxy
+        Dim saProxy As ADOProxy
+        Dim saMasterProxy As ADOProxy
         Dim saErrDescription As String
         Dim saTextInfo As TextInfo
 
@@ -268,16 +268,16 @@ Public Class XMLExport
                     saFilePath = Left(FileName, InStrRev(FileName, "\"))
                     saFileNamePacked = Right(FileName, Len(FileName) - Len(saFilePath))
                     saFileName = GetSAFTempPath()
-                    saPartName = saFileName + "ZipTmp" + Convert.ToString(Vb6Format(Now, "YYYYMMDDHHMMSS"))
-                    System.IO.Directory.CreateDirectory(saPartName)
+                    saTempDir = saFileName + "ZipTmp" + Vb6Format(Now, "YYYYMMDDHHMMSS")
+                    System.IO.Directory.CreateDirectory(saTempDir)
                     ' "C:\out\data" gives "C:\out\data.zip" and a temporary "data.xml", or
                     ' "data.rev.xml" in REV mode. "C:\out\data.zip" gives the same two names.
                     If Right(FileName, 4) <> ".zip" Then
                         saFileName = FileName + ".zip"
-                        FileName = saPartName + "\" + saFileNamePacked + saExtension
+                        FileName = saTempDir + "\" + saFileNamePacked + saExtension
                     Else
                         saFileName = FileName
-                        FileName = saPartName + "\" + Left(saFileNamePacked, Len(saFileNamePacked) - 4) + saExtension
+                        FileName = saTempDir + "\" + Left(saFileNamePacked, Len(saFileNamePacked) - 4) + saExtension
                     End If
 
                     ' Only the archive is checked, because the XML goes into a new temporary
@@ -317,34 +317,34 @@ Public Class XMLExport
             '/////////////////////////////////////////////////////
             'Process WorkeR module Holidays - very tricky
             '/////////////////////////////////////////////////////
-            saX1 = GetADOProxy("WRHoliday")
+            saProxy = GetADOProxy("WRHoliday")
             ' Assigning me_ADOProxy routes this proxy's Advance event to the progress handler,
             ' so the user can cancel during this export. Only the main export's result flag is
             ' acted on.
-            me_ADOProxy = saX1
+            me_ADOProxy = saProxy
             saRecSet = saServer.InitObject("WRHoliday", "", "", "", SAFRecordSetType.safRecordsetPre)
-            saErrorFlag = saX1.ExportRSet(saRecSet, "", Nothing, "", Mode)
+            saErrorFlag = saProxy.ExportRSet(saRecSet, "", Nothing, "", Mode)
             saRecSet = Nothing
 
             '/////////////////////////////////////////////////////
             'Workers Adjustment Module specials
             '/////////////////////////////////////////////////////
-            saX1 = GetADOProxy("WRPayAccount")
-            me_ADOProxy = saX1
+            saProxy = GetADOProxy("WRPayAccount")
+            me_ADOProxy = saProxy
             saRecSet = saServer.InitObject("WRPayAccount", "", "", "", SAFRecordSetType.safRecordsetPre)
-            saErrorFlag = saX1.ExportRSet(saRecSet, "", Nothing, "", Mode)
+            saErrorFlag = saProxy.ExportRSet(saRecSet, "", Nothing, "", Mode)
             saRecSet = Nothing
 
-            saX1 = GetADOProxy("WRPayHoldback")
-            me_ADOProxy = saX1
+            saProxy = GetADOProxy("WRPayHoldback")
+            me_ADOProxy = saProxy
             saRecSet = saServer.InitObject("WRPayHoldback", "", "", "", SAFRecordSetType.safRecordsetPre)
-            saErrorFlag = saX1.ExportRSet(saRecSet, "", Nothing, "", Mode)
+            saErrorFlag = saProxy.ExportRSet(saRecSet, "", Nothing, "", Mode)
             saRecSet = Nothing
 
-            saX1 = GetADOProxy("WRPayHoldbackRel")
-            me_ADOProxy = saX1
+            saProxy = GetADOProxy("WRPayHoldbackRel")
+            me_ADOProxy = saProxy
             saRecSet = saServer.InitObject("WRPayHoldbackRel", "", "", "", SAFRecordSetType.safRecordsetPre)
-            saErrorFlag = saX1.ExportRSet(saRecSet, "", Nothing, "", Mode)
+            saErrorFlag = saProxy.ExportRSet(saRecSet, "", Nothing, "", Mode)
             saRecSet = Nothing
         End If
 
@@ -355,19 +355,19 @@ Public Class XMLExport
             ' One-level recursion is forced only while BRAccountCat is exported. Afterwards it
             ' is restored from the ExportOneLevel property.
             g_ExportOneLevel = True
-            saX1 = GetADOProxy("BRAccountCat")
-            me_ADOProxy = saX1
+            saProxy = GetADOProxy("BRAccountCat")
+            me_ADOProxy = saProxy
             saRecSet = saServer.InitObject("BRAccountCat", "", "", "", SAFRecordSetType.safRecordsetPre)
-            saErrorFlag = saX1.ExportRSet(saRecSet, "", Nothing, "", Mode)
+            saErrorFlag = saProxy.ExportRSet(saRecSet, "", Nothing, "", Mode)
             saRecSet = Nothing
             g_ExportOneLevel = CBool(ParamsValue(me_Properties, "ExportOneLevel"))
         End If
 
-        saX = GetADOProxy(me_SAFObject.SafType)
+        saMasterProxy = GetADOProxy(me_SAFObject.SafType)
         If me_Generic Then
-            saX.DocMaster = True
+            saMasterProxy.DocMaster = True
         End If
-        saX.Master = True
+        saMasterProxy.Master = True
         '/////////////////////////////////////////////////////
         'Export Code
         '/////////////////////////////////////////////////////
@@ -379,13 +379,13 @@ Public Class XMLExport
             me_Callback.Notify(123, enuSAFNotifies.safProgressMessage, "", me_SAFObject.Count + 2)
         End If
 
-        me_ADOProxy = saX
+        me_ADOProxy = saMasterProxy
 
-        saErrorFlag = saX.ExportRSet(me_SAFObject, "", Nothing, "", Mode)
+        saErrorFlag = saMasterProxy.ExportRSet(me_SAFObject, "", Nothing, "", Mode)
         ' Proxies flagged during the export are rescanned before anything is saved.
         If saErrorFlag = ADOProxy.ADOProxyErrors.apeNeedRescan Then
-            For Each saX1 In g_ADOProxies.Values
-                With saX1
+            For Each saProxy In g_ADOProxies.Values
+                With saProxy
                     If .NeedRescan Then .Rescan()
                 End With
             Next
@@ -404,10 +404,10 @@ Public Class XMLExport
             g_Continuous = True
         Else
             g_Continuous = False
-            For Each saX1 In g_ADOProxies.Values
+            For Each saProxy In g_ADOProxies.Values
                 ' Proxies with no records produce no file.
-                If saX1.RecCount > 0 Then
-                    saX1.XMLSave(FileName + ".files", "")
+                If saProxy.RecCount > 0 Then
+                    saProxy.XMLSave(FileName + ".files", "")
                 End If
             Next
             g_ADOMaster.XMLSave(FileName)
@@ -417,7 +417,7 @@ Public Class XMLExport
         End If
         ' A continuous call (empty FileName) has nothing to pack yet.
         If Mode = "Packed" And FileName <> "" Then
-            ' From here on, zip problems are reported through mZip_ZipError and g_ZipError,
+            ' From here on, zip problems are reported through mZip_ZipError and mZipError,
             ' not by jumping to PROC_ERR.
             On Error Resume Next
             saTextInfo = CultureInfo.CurrentCulture.TextInfo
@@ -430,12 +430,12 @@ Public Class XMLExport
             mZip.ZipErrorAction = ZipErrorAction.InvokeErrorEvent
             mZip.CompressionMethod = CompressionMethod.Deflate
 
-            g_ZipError = ""
+            mZipError = ""
             Dim saObjDir As String = FileName & ".files"
-            Dim saFileNameMask As String = Mid(FileName, InStrRev(FileName, "\") + 1)
+            Dim saBareFileName As String = Mid(FileName, InStrRev(FileName, "\") + 1)
             ' Inside the archive the folder is named after the XML file, for example
             ' "data.xml.files". The XML itself sits at the archive root.
-            saZipObj = mZip.AddDirectory(saObjDir, saFileNameMask & ".files")
+            saZipObj = mZip.AddDirectory(saObjDir, saBareFileName & ".files")
             saZipObj.CompressionMethod = CompressionMethod.Deflate
             saZipObj = mZip.AddFile(FileName, "")
             saZipObj.CompressionMethod = CompressionMethod.Deflate
@@ -447,8 +447,8 @@ Public Class XMLExport
 
             ' Only the last zip error is kept. If the archive is missing but no error was
             ' raised, a generic pack error is shown.
-            If g_ZipError <> "" Then
-                saMsg = SStr(safStrings.str_bkpackerror) + vbCrLf + g_ZipError
+            If mZipError <> "" Then
+                saMsg = SStr(safStrings.str_bkpackerror) + vbCrLf + mZipError
                 me_Callback.MsgBox(0, saMsg, safExclamation + safOKOnly, "", "", 0)
             Else
                 If Not File.Exists(mZip.Name) Then
@@ -461,7 +461,7 @@ Public Class XMLExport
             ' the archive was written.
             If Directory.Exists(saObjDir) Then System.IO.Directory.Delete(saObjDir, True)
             If File.Exists(FileName) Then File.Delete(FileName)
-            If Directory.Exists(saPartName) Then System.IO.Directory.Delete(saPartName, True)
+            If Directory.Exists(saTempDir) Then System.IO.Directory.Delete(saTempDir, True)
             mZip = Nothing
         End If
 
@@ -514,7 +514,7 @@ PROC_MUSTEND:
         If Convert.ToString(ParamsValue(me_Properties, "General", "LogFile")) <> "" Then
             If Trim(g_ExpMessages) <> "" Then
                 Dim sw As New StreamWriter(Convert.ToString(ParamsValue(me_Properties, "General", "LogFile")), True)
-                sw.Write(vbCrLf + "****** Errors " & CStr(Today) & " " & CStr(TimeOfDay) & " ******" + vbCrLf & Convert.ToString(g_ExpMessages))
+                sw.Write(vbCrLf + "****** Errors " & CStr(Today) & " " & CStr(TimeOfDay) & " ******" + vbCrLf & g_ExpMessages)
                 sw.Close()
             End If
         End If
@@ -524,8 +524,8 @@ PROC_MUSTEND:
             me_ADOProxy = Nothing
             g_SAFServer = Nothing
             g_ExpMessages = ""
-            For Each saX1 In g_ADOProxies.Values
-                saX1.Destroy()
+            For Each saProxy In g_ADOProxies.Values
+                saProxy.Destroy()
             Next
             g_ADOProxies.Clear()
             g_ADOProxies = Nothing
@@ -554,23 +554,23 @@ PROC_MUSTEND:
             End If
         End If
         If me_SAFObject Is Nothing Then Exit Function
-        Dim safProgID As String
+        Dim saSuffix As String
         Select Case me_SAFObject.safType
             Case "GDOCUMENT"
                 me_Generic = True
                 ' This suffix goes into the normal file mask, for example ".GRArticle" for
                 ' type GRArticle.
-                safProgID = ".SAFDoc"
+                saSuffix = ".SAFDoc"
             Case Else
                 me_Generic = False
-                safProgID = "." + me_SAFObject.safType
+                saSuffix = "." + me_SAFObject.safType
         End Select
         If Mode = "Packed" Then
             ParamsValue(me_Properties, "Filemask") = SStr(safStrings.strZipFileMask, "", "")
         ElseIf Mode = "REV" Then
             ParamsValue(me_Properties, "Filemask") = SStr(safStrings.strXMLFileMaskREV, "", "")
         Else
-            ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strXMLFileMask, CStr(safProgID), safProgID)
+            ParamsValue(me_Properties, "FileMask") = SStr(safStrings.strXMLFileMask, saSuffix, saSuffix)
         End If
 
         Return True
@@ -631,7 +631,7 @@ PROC_MUSTEND:
         If e.Exception IsNot Nothing Then
             ' Only the last error is kept, as the exception type name and message on two
             ' lines.
-            g_ZipError = e.Exception.[GetType]().Name & vbCrLf + e.Exception.Message
+            mZipError = e.Exception.[GetType]().Name & vbCrLf + e.Exception.Message
         End If
     End Sub
 End Class

@@ -47,7 +47,7 @@ Public Class XMLImport
         End Set
     End Property
 
-    Public Property [Mode] As String Implements ISAFImportExportNET.Mode
+    Public Property Mode As String Implements ISAFImportExportNET.Mode
         Get
             Return mMode
         End Get
@@ -57,24 +57,20 @@ Public Class XMLImport
     End Property
 
     Private Function ISAFImportExportNET_ImportData(SAFConnect As SAFTypeLibNET.ISAFConnect, FileName As String) As Object Implements ISAFImportExportNET.ImportData
-        Dim vMsg As String
-        Dim vErr As String
         Dim vHasErrors As Boolean
-        Dim mRS As ADOProxy
-        Dim mCounter As Integer
+        Dim vProxy As ADOProxy
+        Dim vImportMode As Integer
 
         Dim vObjAttr As Integer
         Dim vADOProxies() As ADOProxy
-        Dim vADOProxy1 As ADOProxy
+        Dim vADOProxy As ADOProxy
 
         Dim vErrorDescription As String
         Dim vTempLocation As String
         Dim vErrorLog As StreamWriter
-        Dim vRunning As Boolean
+        Dim vZipImport As Boolean
         Dim vZip As Ionic.Zip.ZipFile
 
-        vMsg = ""
-        vErr = ""
         vTempLocation = ""
 
         ' Initialize returned variable
@@ -130,30 +126,30 @@ Public Class XMLImport
             ' execution continues with the next statement.
             On Error Resume Next
 
-            Dim vDefCulture As Globalization.TextInfo
-            Dim RChars As String
-            vDefCulture = Globalization.CultureInfo.CurrentCulture.TextInfo
+            Dim vTextInfo As Globalization.TextInfo
+            Dim vComment As String
+            vTextInfo = Globalization.CultureInfo.CurrentCulture.TextInfo
 
             vZip = New Ionic.Zip.ZipFile(FileName)
-            RChars = vZip.Comment
+            vComment = vZip.Comment
 
-            If RChars <> "" Then
-                Dim RCharset As Integer = 0
+            If vComment <> "" Then
+                Dim vCodePage As Integer = 0
                 ' A comment such as "cp:866" names the code page for entry names; Mid strips the
                 ' "cp:" prefix, leaving "866".
-                If RChars Like "cp:*" Then
+                If vComment Like "cp:*" Then
                     'WinRAR Comment for charset
-                    RChars = Mid(RChars, 4)
+                    vComment = Mid(vComment, 4)
 
                     ' vZip is closed and cleared first so that a non-numeric code page falls
                     ' through to the OEM code page of the current culture.
                     vZip.Dispose()
                     vZip = Nothing
-                    If Integer.TryParse(RChars, RCharset) Then
-                        vZip = New Ionic.Zip.ZipFile(FileName, System.Text.Encoding.GetEncoding(RCharset))
+                    If Integer.TryParse(vComment, vCodePage) Then
+                        vZip = New Ionic.Zip.ZipFile(FileName, System.Text.Encoding.GetEncoding(vCodePage))
                     End If
                     If vZip Is Nothing Then
-                        vZip = New Ionic.Zip.ZipFile(FileName, System.Text.Encoding.GetEncoding(vDefCulture.OEMCodePage))
+                        vZip = New Ionic.Zip.ZipFile(FileName, System.Text.Encoding.GetEncoding(vTextInfo.OEMCodePage))
                     End If
                 Else
                     vZip = New Ionic.Zip.ZipFile(FileName, System.Text.Encoding.Default)
@@ -170,7 +166,7 @@ Public Class XMLImport
             If 1 = 1 Then
 
                 'Set the flag, because we zipped the files
-                vRunning = True
+                vZipImport = True
 
                 'Extract to temp
                 vZip.CaseSensitiveRetrieval = False
@@ -254,9 +250,9 @@ Public Class XMLImport
 
         g_ADOProxies.Values.CopyTo(vADOProxies, 0)
         ''Start reading info into any file
-        For Each vADOProxy1 In vADOProxies
+        For Each vADOProxy In vADOProxies
 
-            me_ADOProxy = vADOProxy1
+            me_ADOProxy = vADOProxy
 
             'Call the importer with the file selection
             'Select the file type we will read...
@@ -328,19 +324,19 @@ Public Class XMLImport
                 ' A missing or unrecognised setting falls back to im_MissingNewer.
                 Select Case ParamsValue(me_Properties, me_ADOProxy.SAFType, "Import")
                     Case "All"
-                        mCounter = ADOProxy.ImportModes.im_All
+                        vImportMode = ADOProxy.ImportModes.im_All
                     Case "Existing"
-                        mCounter = ADOProxy.ImportModes.im_Existing
+                        vImportMode = ADOProxy.ImportModes.im_Existing
                     Case "Newer"
-                        mCounter = ADOProxy.ImportModes.im_Newer
+                        vImportMode = ADOProxy.ImportModes.im_Newer
                     Case "Same"
-                        mCounter = ADOProxy.ImportModes.im_Same
+                        vImportMode = ADOProxy.ImportModes.im_Same
                     Case "Older"
-                        mCounter = ADOProxy.ImportModes.im_Older
+                        vImportMode = ADOProxy.ImportModes.im_Older
                     Case "Missing"
-                        mCounter = ADOProxy.ImportModes.im_Missing
+                        vImportMode = ADOProxy.ImportModes.im_Missing
                     Case Else
-                        mCounter = ADOProxy.ImportModes.im_MissingNewer
+                        vImportMode = ADOProxy.ImportModes.im_MissingNewer
                 End Select
 
                 ' Payroll types (prefix "W") need their periods, formulas, holidays and lists
@@ -348,34 +344,34 @@ Public Class XMLImport
                 ' the main import.
                 If Left$(me_ADOProxy.SAFType, 1) = "W" Then
                     'Check Payroll Periods
-                    mRS = GetADOProxy("BRPeriod")
+                    vProxy = GetADOProxy("BRPeriod")
                     'Import a recordset
                     '(DXCode<>'')
-                    If mRS.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "DXCode<>''", True) <> ADOProxy.ADOProxyErrors.apeNoError Then
+                    If vProxy.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "DXCode<>''", True) <> ADOProxy.ADOProxyErrors.apeNoError Then
                         g_ImpMessages = g_ImpMessages & " - BRPeriod - " & gImpRecError & vbCrLf
                     End If
-                    mRS = Nothing
+                    vProxy = Nothing
                     'Check Formula Factors
-                    mRS = GetADOProxy("WRFormula")
+                    vProxy = GetADOProxy("WRFormula")
                     'Import a recordset
-                    If mRS.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "DXCode<>''", True) <> ADOProxy.ADOProxyErrors.apeNoError Then
+                    If vProxy.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "DXCode<>''", True) <> ADOProxy.ADOProxyErrors.apeNoError Then
                         g_ImpMessages = g_ImpMessages & " - WRFormula - " & gImpRecError & vbCrLf
                     End If
-                    mRS = Nothing
+                    vProxy = Nothing
                     'Check Holidays
-                    mRS = GetADOProxy("WRHoliday")
+                    vProxy = GetADOProxy("WRHoliday")
                     'Import a recordset
-                    If mRS.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "DXCode<>''", True) <> ADOProxy.ADOProxyErrors.apeNoError Then
+                    If vProxy.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "DXCode<>''", True) <> ADOProxy.ADOProxyErrors.apeNoError Then
                         g_ImpMessages = g_ImpMessages & " - WRHoliday - " & gImpRecError & vbCrLf
                     End If
-                    mRS = Nothing
+                    vProxy = Nothing
                     'Check WhtAssetQueVal
-                    mRS = GetADOProxy("WQList")
+                    vProxy = GetADOProxy("WQList")
                     'Import a recordset
-                    If mRS.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "DXCode<>''", True) <> ADOProxy.ADOProxyErrors.apeNoError Then
+                    If vProxy.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "DXCode<>''", True) <> ADOProxy.ADOProxyErrors.apeNoError Then
                         g_ImpMessages = g_ImpMessages & " - WQList - " & gImpRecError & vbCrLf
                     End If
-                    mRS = Nothing
+                    vProxy = Nothing
                 End If
 
                 'Check GL Account Category for BQStatement and BQBudget
@@ -386,20 +382,20 @@ Public Class XMLImport
 
                 If (me_ADOProxy.SAFType = "BQStatement") OrElse (me_ADOProxy.SAFType = "BQBudget") Then
                     'Check GL Account Categories
-                    mRS = GetADOProxy("BRAccountCat")
+                    vProxy = GetADOProxy("BRAccountCat")
                     ' Categories are imported only when ScanExisting returns True.
-                    If mRS.ScanExisting("BRAccountCat", True) Then
+                    If vProxy.ScanExisting("BRAccountCat", True) Then
                         'Import a recordset
-                        If mRS.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "_ID=0", True) <> ADOProxy.ADOProxyErrors.apeNoError Then
+                        If vProxy.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "_ID=0", True) <> ADOProxy.ADOProxyErrors.apeNoError Then
                             g_ImpMessages = g_ImpMessages & " - BRAccountCat - " & gImpRecError & vbCrLf
                         End If
                     End If
-                    mRS = Nothing
+                    vProxy = Nothing
                 End If
 
                 'Import the file
 
-                Select Case me_ADOProxy.ImportRSet("", mCounter, me_Callback, "", Not CBool(ParamsValue(me_Properties, "NoUI")), True, False, False, [Mode])
+                Select Case me_ADOProxy.ImportRSet("", vImportMode, me_Callback, "", Not CBool(ParamsValue(me_Properties, "NoUI")), True, False, False, Mode)
                     Case ADOProxy.ADOProxyErrors.apeNoError
                     Case ADOProxy.ADOProxyErrors.apeUserAbort
                         vHasErrors = True
@@ -410,12 +406,12 @@ Public Class XMLImport
 
                 ' Pay holdbacks are imported after the payroll records themselves.
                 If Left$(me_ADOProxy.SAFType, 1) = "W" Then
-                    mRS = GetADOProxy("WRPayHoldback")
+                    vProxy = GetADOProxy("WRPayHoldback")
                     'Import a recordset
-                    If mRS.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "DXCode<>''", True, , , True) <> ADOProxy.ADOProxyErrors.apeNoError Then
+                    If vProxy.ImportRSet("", ADOProxy.ImportModes.im_All, Nothing, "DXCode<>''", True, , , True) <> ADOProxy.ADOProxyErrors.apeNoError Then
                         g_ImpMessages = g_ImpMessages & " - WRPayHoldback - " & gImpRecError & vbCrLf
                     End If
-                    mRS = Nothing
+                    vProxy = Nothing
                 End If
 
             End If
@@ -507,9 +503,9 @@ ImportExit:
 
         On Error Resume Next
 
-        ' vRunning is set only after the archive was opened, so this deletion happens only for zip
+        ' vZipImport is set only after the archive was opened, so this deletion happens only for zip
         ' imports.
-        If vRunning = True Then
+        If vZipImport = True Then
             ' Dir is pointed away from the temp folder before that folder is removed.
             Call Dir("c:\")
             Call Directory.Delete(vTempLocation, True)
@@ -525,8 +521,8 @@ ImportExit:
 
         ' This runs on every path after the zip stage, including an invalid archive, and releases
         ' all proxies before the globals are dropped.
-        For Each mRS In g_ADOProxies.Values
-            mRS.Destroy()
+        For Each vProxy In g_ADOProxies.Values
+            vProxy.Destroy()
         Next
 
         g_ADOProxies.Clear()
@@ -568,7 +564,7 @@ ImportExit:
     End Sub
 
     Public Sub New(ByVal Mode As String)
-        Me.[Mode] = Mode
+        Me.Mode = Mode
         Init()
     End Sub
 
