@@ -121,7 +121,7 @@ L0:
         Dim ADOOK As Boolean
         Dim FoundGRArticle As Boolean
         Dim FoundGRCompany As Boolean
-        Dim FoundGRCCurrency As Boolean
+        Dim FoundRowTables As Boolean
 
 
         On Error GoTo L0
@@ -157,7 +157,7 @@ L0:
                         Case "GRCompany"
                             FoundGRCompany = True
                         Case "DDStoreDRow", "SDInvoiceRow", "SDOrderRow", "PDOrderRow", "PDInvoiceRow"
-                            FoundGRCCurrency = True
+                            FoundRowTables = True
                         Case Else
                     End Select
                 End If
@@ -183,7 +183,7 @@ L0:
                 ' Without an exported article table, the article lookup is built from the article
                 ' columns of whichever row tables were exported.
                 If Not FoundGRArticle Then
-                    If FoundGRCCurrency Then
+                    If FoundRowTables Then
                         g_DictGRArticle = New System.Collections.Generic.Dictionary(Of String, String)
                         If CheckADOProxy("DDStoreDRow") Then GetADOProxy("DDStoreDRow").Imp_FillDictionary("GRArticle", "DXCGRArticle")
                         If CheckADOProxy("SDInvoiceRow") Then GetADOProxy("SDInvoiceRow").Imp_FillDictionary("GRArticle", "DXCGRArticle")
@@ -196,7 +196,7 @@ L0:
                 If Not FoundGRCompany Then
                     ' Company lookups are also triggered by the row-table types. They are filled
                     ' from the exported document header tables.
-                    If FoundGRCCurrency Then
+                    If FoundRowTables Then
                         g_DictGRCompany = New System.Collections.Generic.Dictionary(Of String, String)
                         If CheckADOProxy("SDOrder") Then
                             GetADOProxy("SDOrder").Imp_FillDictionary("GRCompany", "DXCGRCompany")

@@ -39,7 +39,7 @@ nodict:
 		Dim UseGUID As Boolean, Completed As Boolean
 		Dim vBookMark As Object
 		Dim Dict As Dictionary(Of String, String)
-		Dim DXCode, TableFields, DocGUID, IDField As String
+		Dim DXCode, TableFields, IDField As String
 		Dim Codes As String = ""
 		Dim tmpSAFObj As ISAFObject
 
@@ -93,8 +93,7 @@ nodict:
 			.MoveFirst()
 			Do Until .EOF
 				If UseGUID Then
-					DocGUID = Convert.ToString(.Fields("DOCGUID").Value)
-					Codes = Codes & "'" & Replace(DocGUID, "'", "''") & "',"
+					Codes = Codes & "'" & Replace(Convert.ToString(.Fields("DOCGUID").Value), "'", "''") & "',"
 				Else
 					Codes = Codes & "'" & Replace(Convert.ToString(.Fields("DXCode").Value), "'", "''") & "',"
 				End If
@@ -192,22 +191,22 @@ none:
 
 	Public Function ScanExisting(ByVal SAFType As String, Optional ByVal FillWithZeros As Boolean = False, Optional Mode As String = "") As Boolean
 
-		Dim Codes, DXCode, DocGUID, TableFields, IDField As String
+		Dim Codes, DXCode, TableFields, IDField As String
 		Dim UseGUID As Boolean, SAFIndex As Boolean
 		Dim vBookMark As Object
 		Dim bGRArtCompletion, bMRBOM, Completed As Boolean
 
 		vBookMark = Nothing
 
-		On Error GoTo nodictEx
-		If me_ADOSet Is Nothing Then GoTo nodictEx
-		If g_SAFServer Is Nothing Then GoTo nodictEx
+		On Error GoTo ScanExit
+		If me_ADOSet Is Nothing Then GoTo ScanExit
+		If g_SAFServer Is Nothing Then GoTo ScanExit
 
-		If SAFType = "" Then GoTo nodictEx
+		If SAFType = "" Then GoTo ScanExit
 		If SAFType = "GRReport" Or SAFType = "SAFForms" Or SAFType = "SAFScript" Or SAFType = "SAFMacro" Then
 			TableFields = "DXCODE, ID, TS"
 			IDField = "DXCODE"
-		ElseIf SAFType = "SAFShortcut" Or SAfType = "SAFTree" Or SAFType = "SAFOptionList" Then
+		ElseIf SAFType = "SAFShortcut" Or SAFType = "SAFTree" Or SAFType = "SAFOptionList" Then
 			TableFields = "SAFIndex, ID, Name"
 			IDField = "SAFIndex"
 		ElseIf isRegister(g_SAFServer.SAFConnect, Nothing, SAFType) Or SAFType = "DRSTOCKRESERVE" Or SAFType = "BRPERIOD" Or SAFType = "BRPERIODBEGINNING" Or SAFType = "BQSTATEMENT" Or SAFType = "WQSTATEMENT" Or SAFType = "BQBUDGET" Then
@@ -245,9 +244,9 @@ none:
 				TableFields = "SAFINDEX, ID"
 				SAFIndex = True
 			Else
-				GoTo nodictEx
+				GoTo ScanExit
 			End If
-			On Error GoTo nodictEx
+			On Error GoTo ScanExit
 
 		End If
 
@@ -257,8 +256,7 @@ none:
 			.MoveFirst()
 			Do Until .EOF
 				If UseGUID Then
-					DocGUID = Convert.ToString(.Fields("DOCGUID").Value)
-					Codes = Codes & "'" & Replace(DocGUID, "'", "''") & "',"
+					Codes = Codes & "'" & Replace(Convert.ToString(.Fields("DOCGUID").Value), "'", "''") & "',"
 				Else
 					If SAFType = "GRFilter" Then
 						' The N prefix sends the codes as Unicode literals. GUID keys are sent
@@ -291,7 +289,7 @@ none:
 					If Len(Codes) = 0 Then Exit Do
 					Codes = Left(Codes, Len(Codes) - 1)
 					tmpSAFObj = g_SAFServer.InitObject("SELECT " & TableFields & " FROM " & SAFType & " with (nolock) WHERE " & IDField & " IN(" & Codes & ") ORDER BY ID", "", "", "", SAFRecordSetType.SAFRecordSetTypeSQL)
-					If tmpSAFObj Is Nothing Then GoTo nodictEx
+					If tmpSAFObj Is Nothing Then GoTo ScanExit
 					With tmpSAFObj
 						Do Until .EOF
 							DXCode = Convert.ToString(.Field(IDField))
@@ -321,7 +319,7 @@ none:
 		End With
 		ScanExisting = True
 
-nodictEx:
+ScanExit:
 		If bGRArtCompletion Then
 			SAFType = "GRArtCompletion"
 		ElseIf bMRBOM Then

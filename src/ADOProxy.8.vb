@@ -381,7 +381,7 @@ L0:
 
   Public Function ImportSAFMOption(ByVal ImportFilter As String) As ADOProxyErrors
 
-    Dim myDict      As ISAFObject
+    Dim OptionRow      As ISAFObject
 
     ImportSAFMOption = ADOProxyErrors.apeNoError
 
@@ -410,9 +410,9 @@ L0:
           ' and Name.
           If Convert.ToString(Me.GetADOField("SAFIndex", 0)) <> "" Then
 
-            myDict = g_SAFServer.InitObject("SELECT ID FROM SAFMOption with (nolock) WHERE SAFIndex=N'" & Replace(Convert.ToString(Me.GetADOField("SAFIndex", 0)), "'", "''") & "'", "", "", "", SAFRecordSetType.RSSAFObject)
+            OptionRow = g_SAFServer.InitObject("SELECT ID FROM SAFMOption with (nolock) WHERE SAFIndex=N'" & Replace(Convert.ToString(Me.GetADOField("SAFIndex", 0)), "'", "''") & "'", "", "", "", SAFRecordSetType.RSSAFObject)
 
-            If myDict.EOF Then
+            If OptionRow.EOF Then
 
               ' Quotes are doubled inside the N'' literals. A missing OptValue inserts an empty
               ' string, while an update leaves the stored value as it is.
@@ -426,17 +426,17 @@ L0:
               Call Me.me_SAFObject.SAFConnect.ExecuteSQL("UPDATE SAFMOption" & vbNewLine & _
                 "SET Category=N'" & Replace(Convert.ToString(Me.GetADOField("Category", 0)), "'", "''") & "', Name=N'" & Replace(Convert.ToString(Me.GetADOField("Name", 0)), "'", "''") & "'" _
                 & If(IsNothing(Me.GetADOField("OptValue", 0)), "", ", OptValue=N'" & Replace(Convert.ToString(Me.GetADOField("OptValue", 0)), "'", "''") & "'") & vbNewLine & _
-                "WHERE ID=" & Convert.ToString(myDict.Field("ID")), SQLExecuteEnum.SQLExecNoRecords)
+                "WHERE ID=" & Convert.ToString(OptionRow.Field("ID")), SQLExecuteEnum.SQLExecNoRecords)
 
             End If
 
-            myDict = Nothing
+            OptionRow = Nothing
 
           Else
 
-            myDict = g_SAFServer.InitObject("SELECT ID FROM SAFMOption with (nolock) WHERE Category=N'" & Replace(Convert.ToString(Me.GetADOField("Category", 0)), "'", "''") & "' AND Name=N'" & Replace(Convert.ToString(Me.GetADOField("Name", 0)), "'", "''") & "'", "", "", "", SAFRecordSetType.RSSAFObject)
+            OptionRow = g_SAFServer.InitObject("SELECT ID FROM SAFMOption with (nolock) WHERE Category=N'" & Replace(Convert.ToString(Me.GetADOField("Category", 0)), "'", "''") & "' AND Name=N'" & Replace(Convert.ToString(Me.GetADOField("Name", 0)), "'", "''") & "'", "", "", "", SAFRecordSetType.RSSAFObject)
 
-            If myDict.EOF Then
+            If OptionRow.EOF Then
 
               Call Me.me_SAFObject.SAFConnect.ExecuteSQL("INSERT INTO SAFMOption(Category, Name, OptValue)" & vbNewLine & _
               "VALUES (N'" & Replace(Convert.ToString(Me.GetADOField("Category", 0)), "'", "''") & "', N'" & Replace(Convert.ToString(Me.GetADOField("Name", 0)), "'", "''") & "', N" & If(IsNothing(Me.GetADOField("OptValue", 0)), "''", "'" & Replace(Convert.ToString(Me.GetADOField("OptValue", 0)), "'", "''") & "'") & ")", SQLExecuteEnum.SQLExecNoRecords)
@@ -446,13 +446,13 @@ L0:
               ' A matched row with no OptValue is left unchanged.
               If IsNothing(Me.GetADOField("OptValue", 0)) = False Then
 
-                Call Me.me_SAFObject.SAFConnect.ExecuteSQL("UPDATE SAFMOption SET OptValue=N'" & Replace(Convert.ToString(Me.GetADOField("OptValue", 0)), "'", "''") & "' WHERE ID=" & Convert.ToString(myDict.Field("ID")), SQLExecuteEnum.SQLExecNoRecords)
+                Call Me.me_SAFObject.SAFConnect.ExecuteSQL("UPDATE SAFMOption SET OptValue=N'" & Replace(Convert.ToString(Me.GetADOField("OptValue", 0)), "'", "''") & "' WHERE ID=" & Convert.ToString(OptionRow.Field("ID")), SQLExecuteEnum.SQLExecNoRecords)
 
               End If
 
             End If
 
-            myDict = Nothing
+            OptionRow = Nothing
 
           End If
 
@@ -462,7 +462,7 @@ L0:
 
       End With
 
-      myDict = Nothing
+      OptionRow = Nothing
 
       Return ADOProxyErrors.apeNoError
 
@@ -544,7 +544,7 @@ L2:
     Dim Parts As New List(Of String)
     Dim Num As Long
 
-    For Each Part As String In Split(Convert.ToString(Value), ",")
+    For Each Part As String In Split(Value, ",")
       If Trim(Part) = "" Then Continue For
       ' A single token that is not a whole number rejects the entire list, so the caller exports
       ' nothing. Blank tokens are skipped and numbers are rewritten in invariant form, e.g. " 5,
