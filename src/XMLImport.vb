@@ -163,56 +163,53 @@ Public Class XMLImport
             ' characters under any culture.
             vTempLocation = Left$(FileName, InStrRev(FileName, "\")) & "ZipTmp" & Replace(Replace(Replace(Replace(Vb6Format(Now(), "YYYYMMDDHHMMSS"), "/", ""), ":", ""), ".", ""), "-", "")
 
-            If 1 = 1 Then
+            'Set the flag, because we zipped the files
+            vZipImport = True
 
-                'Set the flag, because we zipped the files
-                vZipImport = True
+            'Extract to temp
+            vZip.CaseSensitiveRetrieval = False
 
-                'Extract to temp
-                vZip.CaseSensitiveRetrieval = False
+            'Every entry must resolve to a location inside the temp folder
+            Dim vBaseDir As String = ""
+            Dim vEntriesInside As Boolean = True
+            ' The trailing separator makes this a true folder prefix, so an entry that
+            ' resolves to a sibling folder whose name merely starts with the temp folder name
+            ' fails the StartsWith test.
+            vBaseDir = Path.GetFullPath(vTempLocation).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+            If vBaseDir = "" Then vEntriesInside = False
+            ' Every entry is checked before anything is extracted, and a single entry
+            ' resolving outside the temp folder (for example one named with "..\") rejects the
+            ' whole archive.
+            For Each vEntry As Ionic.Zip.ZipEntry In vZip.Entries
+                Dim vEntryInside As Boolean = False
+                vEntryInside = Path.GetFullPath(Path.Combine(vBaseDir, vEntry.FileName)).StartsWith(vBaseDir, StringComparison.OrdinalIgnoreCase)
+                If Not vEntryInside Then vEntriesInside = False
+            Next
+            If Not vEntriesInside Then
+                me_Callback.MsgBox(0, SStr(safStrings.msg_InvalidZipFile), SAFMsgBoxStyle.safbsCritical, "", "")
+                GoTo ImportExit
+            End If
 
-                'Every entry must resolve to a location inside the temp folder
-                Dim vBaseDir As String = ""
-                Dim vEntriesInside As Boolean = True
-                ' The trailing separator makes this a true folder prefix, so an entry that
-                ' resolves to a sibling folder whose name merely starts with the temp folder name
-                ' fails the StartsWith test.
-                vBaseDir = Path.GetFullPath(vTempLocation).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-                If vBaseDir = "" Then vEntriesInside = False
-                ' Every entry is checked before anything is extracted, and a single entry
-                ' resolving outside the temp folder (for example one named with "..\") rejects the
-                ' whole archive.
-                For Each vEntry As Ionic.Zip.ZipEntry In vZip.Entries
-                    Dim vEntryInside As Boolean = False
-                    vEntryInside = Path.GetFullPath(Path.Combine(vBaseDir, vEntry.FileName)).StartsWith(vBaseDir, StringComparison.OrdinalIgnoreCase)
-                    If Not vEntryInside Then vEntriesInside = False
-                Next
-                If Not vEntriesInside Then
-                    me_Callback.MsgBox(0, SStr(safStrings.msg_InvalidZipFile), SAFMsgBoxStyle.safbsCritical, "", "")
-                    GoTo ImportExit
-                End If
+            vZip.ExtractAll(vTempLocation, ExtractExistingFileAction.OverwriteSilently)
 
-                vZip.ExtractAll(vTempLocation, ExtractExistingFileAction.OverwriteSilently)
+            ' Only the first .xml file that Dir$ finds is used, and it must have a matching
+            ' "<name>.xml.files" folder, the same path that ADOMaster.FilePath is built from
+            ' below.
+            If Dir$(vTempLocation & "\*.xml") <> "" Then
 
-                ' Only the first .xml file that Dir$ finds is used, and it must have a matching
-                ' "<name>.xml.files" folder, the same path that ADOMaster.FilePath is built from
-                ' below.
-                If Dir$(vTempLocation & "\*.xml") <> "" Then
-
-                    If Directory.Exists(vTempLocation & "\" & Dir$(vTempLocation & "\*.xml") & ".files") Then
-                        ' From here on FileName points into the temp folder, so master and
-                        ' attachment paths resolve to the extracted copy.
-                        FileName = vTempLocation & "\" & Dir$(vTempLocation & "\*.xml")
-                    Else
-                        me_Callback.MsgBox(0, SStr(safStrings.msg_InvalidZipFile), SAFMsgBoxStyle.safbsCritical, "", "")
-                        GoTo ImportExit
-                    End If
+                If Directory.Exists(vTempLocation & "\" & Dir$(vTempLocation & "\*.xml") & ".files") Then
+                    ' From here on FileName points into the temp folder, so master and
+                    ' attachment paths resolve to the extracted copy.
+                    FileName = vTempLocation & "\" & Dir$(vTempLocation & "\*.xml")
                 Else
                     me_Callback.MsgBox(0, SStr(safStrings.msg_InvalidZipFile), SAFMsgBoxStyle.safbsCritical, "", "")
                     GoTo ImportExit
                 End If
-
+            Else
+                me_Callback.MsgBox(0, SStr(safStrings.msg_InvalidZipFile), SAFMsgBoxStyle.safbsCritical, "", "")
+                GoTo ImportExit
             End If
+
         End If
 
 
