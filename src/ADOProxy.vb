@@ -71,65 +71,39 @@ Partial Friend Class ADOProxy
 	Private Function SetSAFObject(ByVal SAFObject As ISAFObject) As Boolean
 		On Error GoTo err_
 		'- Привязка к объекту
-		'1
 		me_SAFObject = SAFObject
-		'2
 		If me_SAFObject Is Nothing Then
-			'3
 			me_SAFType = ""
-			'4
 		Else
-			'5
 			me_SAFType = me_SAFObject.SAFType
-			'6
 			If Not g_ADOProxies.ContainsKey(me_SAFType) Then
-				'7
 				g_ADOProxies.Add(me_SAFType, Me)
-				'8
 			End If
-			'9
 			If me_ADOSet Is Nothing Then
-				'10
 				me_ADOSet = ADOFabricate()
-				'11
 				me_ADOFields = Nothing
-				'12
 			End If
-			'13
 			SetSAFObject = True
-			'14
 		End If
 err_:
 	End Function
 	Public Function XMLSave(ByVal PathName As String, Optional ByVal FileName As String = "") As ADOProxyErrors
 		Dim TableName As String
-		'1
 		If FileName = "" Then
-			'2
 			TableName = me_SAFType & ".xml"
-			'3
 		Else
-			'4
 			TableName = FileName
-			'5
 		End If
-		'6
 		Dim TableType As String = me_SAFType
-		'7
 		If g_ReverseDocExport OrElse g_ReverseITExport Then
-			'8
 			Select Case TableType
 				' These edits change the recordset itself, so it stays reversed after the save.
 				Case "GDocument", "SDInvoice", "PDInvoice", "SDConsignmD", "PDReceiptD"
-					'9
 					With me_ADOSet
-						'10
 						If .RecordCount > 0 Then .MoveFirst()
 						Do Until .EOF
-							'12
 							.Fields("DocName").Value = ""
 
-							'13
 							.Fields("RefType").Value = ReverseField(Convert.ToString(.Fields("RefType").Value))
 
 							' For an IT reverse export of consignments, the department and the
@@ -152,17 +126,13 @@ err_:
 
 							.Update()
 
-							'26
 							.MoveNext()
 						Loop
 					End With
 				Case "DDStoreDRow"
-					'30
 					With me_ADOSet
-						'31
 						If .RecordCount > 0 Then .MoveFirst()
 						Do Until .EOF
-							'33
 							If g_ReverseITExport Then
 								' Rotates the three stores: the department moves into receiver,
 								' the sender moves into department, and the sender becomes null.
@@ -180,63 +150,43 @@ err_:
 							End If
 
 
-							'42
 							.Update()
-							'43
 							.MoveNext()
 						Loop
 					End With
 			End Select
-			'47
 			TableName = Replace(TableName, TableType, ReverseField(TableType))
-			'48
 			TableType = ReverseField(TableType)
-			'49
 		End If
-		'50
 		If Right(PathName, 1) <> "\" Then
-			'51
 			TableName = PathName & "\" & TableName
-			'52
 		Else
-			'53
 			TableName = PathName & TableName
-			'54
 		End If
 		' A failed save raises to the caller, as the edits above do, and registers nothing.
-		'55
 		me_ADOSet.Save(TableName, ADODB.PersistFormatEnum.adPersistXML)
-		'56
 		g_ADOMaster.RegisterTable(TableType, me_ADOSet.RecordCount, TableName, Master, DocMaster)
 	End Function
 
 	Public Function SaveToFile(ByVal FileName As String, ByVal FieldName As String, Optional ByVal WriteMode As SAFServFunctions.ReadMode = SAFServFunctions.ReadMode.apeNormalMode) As ADOProxyErrors
-		'1
 		SaveToFile = ADOProxyErrors.apeNoError
 
 		On Error GoTo err_
 		' Fails only when both arguments are empty. If just one is empty, it goes on to Bin2File.
 		If FileName = "" AndAlso FieldName = "" Then GoTo err_
-		'5
 		SAFServFunctions.Bin2File(FileName, me_SAFObject.Field(FieldName), WriteMode)
-		'6
 		SaveToFile = ADOProxyErrors.apeNoError
 		Exit Function
 err_:
-		'8
 		On Error Resume Next
 		SaveToFile = ADOProxyErrors.apeError
 	End Function
 
 	Public Function XMLLoad(ByVal FileName As String) As ADOProxyErrors
 		On Error GoTo err_
-		'1
 		XMLLoad = ADOProxyErrors.apeNoError
-		'2
 		me_ADOSet = New ADODB.Recordset()
-		'3
 		me_ADOSet.Open(FileName, g_ADOConn, ADODB.CursorTypeEnum.adOpenStatic, ADODB.LockTypeEnum.adLockOptimistic, ADODB.CommandTypeEnum.adCmdFile)
-		'4
 		me_ADOFields = Nothing
 
 		If DocRecord(me_SAFType) Then
@@ -248,25 +198,19 @@ err_:
 		End If
 
 		ImportedFromXML = True
-		'11
 		Exit Function
 ' On any load error the recordset is dropped and the file name is added to g_ImpMessages, while
 ' the function still returns apeNoError.
 err_:
-		'12
 		me_ADOSet = Nothing
-		'13
 		me_ADOFields = Nothing
 		g_ImpMessages = g_ImpMessages & vbCrLf & g_SAFServer.Translate("Err_XMLFileOpen", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & vbCrLf & vbTab & " - " & FileName & vbCrLf
 	End Function
 	Public Function RecCount() As Integer
 		' Количество записей в проксируемом наборе
 		On Error Resume Next
-		'1
 		If Not me_ADOSet Is Nothing Then
-			'2
 			RecCount = me_ADOSet.RecordCount
-			'3
 		End If
 	End Function
 
@@ -275,40 +219,27 @@ err_:
 		Dim SAF_BackID As Object
 
 		SAF_BackID = If(TypeOf BackID Is ADODB.Field, CType(BackID, ADODB.Field).Value, BackID)
-		'2
 		SAFObject.FirstRec()
 
-		'3
 		If SAFObject.EOF Then
-			'4
 			ExportRSet = ADOProxyErrors.apeNoError
-			'5
 			Exit Function
 		End If
 
-		'7
 		If Not PushState() Then
-			'8
 			ExportRSet = ADOProxyErrors.apeNeedRescan
-			'9
 			Exit Function
 		End If
 
-		'11
 		ExportRSet = ADOProxyErrors.apeNoError
 
 		On Error GoTo err_
 
-		'12
 		If Not SetSAFObject(SAFObject) Then
-			'13
 			GoTo err_
 		Else
-			'15
 			With me_SAFObject
-				'16
 				If (.SAFType <> LastTable) OrElse (BackLink = "IDFIRST") OrElse (BackLink = "DXCSAFTree") Then
-					'17
 					.FirstRec()
 					Do Until .EOF
 						' Только для обратного импорта
@@ -323,10 +254,8 @@ err_:
 						Select Case ExportRSet
 							Case ADOProxyErrors.apeError
 								Exit Do
-								'26
 							Case ADOProxyErrors.apeNeedRescan
 								me_Rescan = True
-								'27
 							Case ADOProxyErrors.apeUserAbort
 								PopStateAfterAbort()
 								Exit Function
@@ -334,17 +263,12 @@ err_:
 							Case ADOProxyErrors.apeNoError
 								'Pass
 						End Select
-						'29
 						.NextRec()
 					Loop
 				End If
-				'31
 			End With
-			'33
 			If Not PopState() Then
-				'34
 				ExportRSet = ADOProxyErrors.apeError
-				'35
 			End If
 		End If
 		Exit Function
