@@ -14,27 +14,25 @@ Partial Friend Class ADOProxy
     ''' </summary>
     Private Function ExportRecord(Optional ByVal BackLink As String = "", Optional ByVal BackID As Object = Nothing, Optional ByVal LastTable As String = "", Optional ByVal Mode As String = "") As ADOProxyErrors
         Dim RetVal As ADOProxyErrors
-        Dim [Object] As ISAFObject
+        Dim RelatedObject As ISAFObject
         Dim RowObject As ISAFObject
         Dim TreeObject As ISAFObject
-        Dim OldVersion As ISAFObject = Nothing
-        Dim GUIDValue As System.Guid
-        Dim FieldIndex As Integer
+        Dim UserDefaults As ISAFObject = Nothing
+        Dim LineStart As Integer
         Dim Descriptor As LinkDescriptor
-        Dim Errors As Boolean
+        Dim Cancel As Boolean
         Dim TargetID As Integer
         Dim BackValue As Object
-        Dim KK As Integer
+        Dim LineEnd As Integer
         Dim TValue As Object = Nothing
         Dim CurField As ADODB.Field
-        Dim DelField As String
         Dim Proxy As ADOProxy
         Dim IsNot1899 As Boolean
         Dim IsBlank As Boolean
         Dim NewMessage As String
         Dim LastSAFIndex As String
         Dim rsetmaster As ADODB.Recordset
-        Dim linkback As Object = Nothing
+        Dim LinkValue As Object = Nothing
         Dim Restricted As Object
 
         On Error GoTo Err_Export
@@ -90,10 +88,10 @@ Partial Friend Class ADOProxy
             'Nejprve export tovaru u kterých je podle kterého je vyfiltrováno
             If CInt(Me.me_SAFObject.Field("GRObjectCatRow.IDGRObjectCat")) Then
                 ' Single quotes are doubled so the code can sit inside the quoted filter.
-                [Object] = g_SAFServer.InitObject("GRObjectCat", "", "DXCode='" + Replace(Convert.ToString(Me.me_SAFObject.Field("GRObjectCatRow.GRObjectCat.DXCode")), "'", "''") & "'", "*", SAFRecordSetType.srOpen)
-                If Not [Object].EOF Then
+                RelatedObject = g_SAFServer.InitObject("GRObjectCat", "", "DXCode='" + Replace(Convert.ToString(Me.me_SAFObject.Field("GRObjectCatRow.GRObjectCat.DXCode")), "'", "''") & "'", "*", SAFRecordSetType.srOpen)
+                If Not RelatedObject.EOF Then
                     Proxy = GetADOProxy("GRObjectCat")
-                    RetVal = Proxy.ExportRSet([Object], "", "GRObjectCat", "GDContractRow", "")
+                    RetVal = Proxy.ExportRSet(RelatedObject, "", "GRObjectCat", "GDContractRow", "")
 
                     If RetVal = ADOProxyErrors.apeNeedRescan Then
                         Me.me_Rescan = True
@@ -102,7 +100,7 @@ Partial Friend Class ADOProxy
                         Exit Function
                     End If
                 End If
-                [Object] = Nothing
+                RelatedObject = Nothing
 
             End If
         End If
@@ -148,20 +146,20 @@ Partial Friend Class ADOProxy
                     ElseIf CurField.Name = "Comments" AndAlso Me.me_SAFType = "SAFShortcut" Then
                         TValue = Me.me_SAFObject.Field(CurField.Name)
                         If InStr(1, Convert.ToString(TValue), "(filter)", CompareMethod.Text) > 0 Then
-                            KK = 0
-                            FieldIndex = 1
+                            LineEnd = 0
+                            LineStart = 1
                             ' Cuts out each line containing "(filter)" that follows a line
                             ' break; text before the first line break is never checked. Each
-                            ' pass looks for the next line break after KK, and the loop ends
-                            ' when no "(filter)" follows KK or no further line break is found.
-                            Do Until InStr(KK + 1, Convert.ToString(TValue), "(filter)", CompareMethod.Text) = 0 Or FieldIndex = 0
-                                FieldIndex = InStr(KK + 1, Convert.ToString(TValue), vbNewLine, CompareMethod.Text)
-                                If FieldIndex > 0 Then
-                                    KK = InStr(FieldIndex + 1, Convert.ToString(TValue), vbNewLine, CompareMethod.Text)
+                            ' pass looks for the next line break after LineEnd, and the loop ends
+                            ' when no "(filter)" follows LineEnd or no further line break is found.
+                            Do Until InStr(LineEnd + 1, Convert.ToString(TValue), "(filter)", CompareMethod.Text) = 0 Or LineStart = 0
+                                LineStart = InStr(LineEnd + 1, Convert.ToString(TValue), vbNewLine, CompareMethod.Text)
+                                If LineStart > 0 Then
+                                    LineEnd = InStr(LineStart + 1, Convert.ToString(TValue), vbNewLine, CompareMethod.Text)
                                     ' The last line has no line break after it; it runs to the end.
-                                    If KK = 0 Then KK = Len(Convert.ToString(TValue)) + 1
-                                    If InStr(1, Mid(Convert.ToString(TValue), FieldIndex + 1, KK - FieldIndex), "(filter)", CompareMethod.Text) > 1 Then
-                                        TValue = Left(Convert.ToString(TValue), FieldIndex) + Mid(Convert.ToString(TValue), KK + 2)
+                                    If LineEnd = 0 Then LineEnd = Len(Convert.ToString(TValue)) + 1
+                                    If InStr(1, Mid(Convert.ToString(TValue), LineStart + 1, LineEnd - LineStart), "(filter)", CompareMethod.Text) > 1 Then
+                                        TValue = Left(Convert.ToString(TValue), LineStart) + Mid(Convert.ToString(TValue), LineEnd + 2)
                                     End If
                                 End If
                             Loop
@@ -199,15 +197,12 @@ Partial Friend Class ADOProxy
                         ' The current user's defaults for this shortcut are loaded once per
                         ' record and reused for every later UD_ column, e.g. "UD_Width" reads
                         ' "Width".
-                        If OldVersion Is Nothing Then
+                        If UserDefaults Is Nothing Then
                             Dim userdefaultQuery As String = "select * from safudefault where idsafuser=" & Convert.ToString(g_SAFServer.SAFConnect.UserID) & " and idsafshortcut=" & Convert.ToString(Me.me_SAFObject.Field("id"))
-                            OldVersion = g_SAFServer.InitObject(userdefaultQuery, "", "", "", SAFRecordSetType.srOpen)
-                            OldVersion.FirstRec()
-                            If OldVersion.EOF Or OldVersion.BOF Then
-                            End If
+                            UserDefaults = g_SAFServer.InitObject(userdefaultQuery, "", "", "", SAFRecordSetType.srOpen)
+                            UserDefaults.FirstRec()
                         End If
-                        DelField = Mid(CurField.Name, 4)
-                        TValue = OldVersion.Field(DelField)
+                        TValue = UserDefaults.Field(Mid(CurField.Name, 4))
 
                     ElseIf Me.me_SAFType = "GDContractRow" AndAlso CurField.Name = "DXCGRObjectCat" Then
                         TValue = Me.me_SAFObject.Field("GRObjectCatRow.GRObjectCat.DXCode")
@@ -243,8 +238,7 @@ Partial Friend Class ADOProxy
                                     ' braces. Other records take DocGUID from the exported
                                     ' GDocument row whose ID equals their own ID.
                                     If Me.me_SAFType = "GDocument" Then
-                                        GUIDValue = System.Guid.NewGuid
-                                        TValue = GUIDValue.ToString("B")
+                                        TValue = System.Guid.NewGuid.ToString("B")
                                     Else
                                         Proxy = GetADOProxy("GDocument")
                                         TValue = Proxy.GetADOField("DocGUID", CInt(Me.me_SAFObject.Field("ID")))
@@ -318,7 +312,7 @@ Partial Friend Class ADOProxy
                     If Not IsBlank Then
                         CurField.Value = TValue
                     ElseIf CurField.Name = "DXCode" And Me.me_SAFType <> "BQStatementRow" Then
-                        NewMessage = g_SAFServer.Translate(CStr(Me.me_SAFObject.SAFType), SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & _
+                        NewMessage = g_SAFServer.Translate(Me.me_SAFObject.SAFType, SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & _
                         " - " & g_SAFServer.Translate("Code", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & ":" & _
                         Convert.ToString(If(IsDBNull(Me.me_SAFObject.Field("Code")), "'', ID:" & Convert.ToString(Me.me_SAFObject.Field("ID")), Me.me_SAFObject.Field("Code"))) & _
                         " - " & g_SAFServer.Translate("DXCode", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & _
@@ -332,7 +326,7 @@ Partial Friend Class ADOProxy
                         End If
                         Exit Function
                     ElseIf CurField.Name = "SAFIndex" And Me.me_SAFType = "SAFOptionList" Then
-                        NewMessage = g_SAFServer.Translate(CStr(Me.me_SAFObject.SAFType), SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & " - ID:" & _
+                        NewMessage = g_SAFServer.Translate(Me.me_SAFObject.SAFType, SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & " - ID:" & _
                         Convert.ToString(Me.me_SAFObject.Field("ID")) & " - " & _
                         g_SAFServer.Translate("SAFIndex", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & _
                         g_SAFServer.Translate("Err_MustHaveaValue", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface)
@@ -345,7 +339,7 @@ Partial Friend Class ADOProxy
                         End If
                         Exit Function
                     ElseIf CurField.Name = "DocGUID" Then
-                        NewMessage = g_SAFServer.Translate(CStr(Me.me_SAFObject.SAFType), SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & _
+                        NewMessage = g_SAFServer.Translate(Me.me_SAFObject.SAFType, SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & _
                         " ID: " & Convert.ToString(Me.me_SAFObject.Field("ID")) & " - " & _
                         g_SAFServer.Translate("DocGUID", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface) & _
                         g_SAFServer.Translate("Err_MustHaveaValue", SAFLanguageEnum.safLngEnglish, SAFLanguageEnum.safLngUserInterface)
@@ -369,14 +363,14 @@ Partial Friend Class ADOProxy
         If Me.me_SAFType = "BQBudget" Then
             If CInt(Me.me_SAFObject.Field("IDBQStatement")) Then
                 Proxy = GetADOProxy("BQStatement")
-                RetVal = Proxy.ExportLink(CType(Me.me_SAFObject.Field("BQStatement"), ISAFObject), "DXCode", linkback, Me.me_SAFObject.SAFType)
+                RetVal = Proxy.ExportLink(CType(Me.me_SAFObject.Field("BQStatement"), ISAFObject), "DXCode", LinkValue, Me.me_SAFObject.SAFType)
                 If RetVal = ADOProxyErrors.apeNeedRescan Then
                     Me.me_Rescan = True
                 ElseIf RetVal = ADOProxyErrors.apeUserAbort Then
                     ExportRecord = ADOProxyErrors.apeUserAbort
                     Exit Function
                 ElseIf RetVal = ADOProxyErrors.apeNoError Then
-                    Me.me_ADOSet.Fields("DXCBQStatement").Value = linkback
+                    Me.me_ADOSet.Fields("DXCBQStatement").Value = LinkValue
                     Me.me_ADOSet.Update()
                 End If
             End If
@@ -389,8 +383,8 @@ Partial Friend Class ADOProxy
             ' unless RefType is "External".
             If Convert.ToString(rsetmaster.Fields("RefType").Value) <> "External" Then
                 Proxy = GetADOProxy(Convert.ToString(rsetmaster.Fields("RefType").Value))
-                [Object] = g_SAFServer.InitObject(Convert.ToString(rsetmaster.Fields("RefType").Value), "", "ID=" & Convert.ToString(rsetmaster.Fields("ID").Value), "*", SAFRecordSetType.srOpen)
-                RetVal = Proxy.ExportRSet([Object], "", Nothing, "", "")
+                RelatedObject = g_SAFServer.InitObject(Convert.ToString(rsetmaster.Fields("RefType").Value), "", "ID=" & Convert.ToString(rsetmaster.Fields("ID").Value), "*", SAFRecordSetType.srOpen)
+                RetVal = Proxy.ExportRSet(RelatedObject, "", Nothing, "", "")
                 If RetVal = ADOProxyErrors.apeNeedRescan Then
                     Me.me_Rescan = True
                 ElseIf RetVal = ADOProxyErrors.apeUserAbort Then
@@ -407,10 +401,10 @@ Partial Friend Class ADOProxy
                     ExportRecord = ADOProxyErrors.apeError
                     Exit Function
                 End If
-                [Object] = g_SAFServer.InitObject("SAFMOption", "", "Category='SCRIPTS.Internal' AND Name='" & Replace(Convert.ToString(rsetmaster.Fields("Name").Value), "'", "''") & "'", "*", SAFRecordSetType.srOpen)
-                If Not [Object].EOF Then
+                RelatedObject = g_SAFServer.InitObject("SAFMOption", "", "Category='SCRIPTS.Internal' AND Name='" & Replace(Convert.ToString(rsetmaster.Fields("Name").Value), "'", "''") & "'", "*", SAFRecordSetType.srOpen)
+                If Not RelatedObject.EOF Then
                     Proxy = GetADOProxy("SAFMOption")
-                    RetVal = Proxy.ExportRSet([Object], "", "SAFMOption", "SAFScript", "")
+                    RetVal = Proxy.ExportRSet(RelatedObject, "", "SAFMOption", "SAFScript", "")
                     If RetVal = ADOProxyErrors.apeNeedRescan Then
                         Me.me_Rescan = True
                     ElseIf RetVal = ADOProxyErrors.apeUserAbort Then
@@ -418,7 +412,7 @@ Partial Friend Class ADOProxy
                         Exit Function
                     End If
                 End If
-                [Object] = Nothing
+                RelatedObject = Nothing
             End If
         ElseIf Convert.ToString(Me.me_SAFObject.Attributes(ISAFObjectAttributeEnum.saboIDTName)) = "SAFForms" Then
 
@@ -514,17 +508,17 @@ Partial Friend Class ADOProxy
                         ' ID in the row.
                         If CInt(Me.me_SAFObject.Field(Descriptor.SAFSrcFName)) Then
                             Proxy = GetADOProxy(Descriptor.TargetTable)
-                            RetVal = Proxy.ExportLink(CType(Me.me_SAFObject.Field(Descriptor.FieldName), ISAFObject), Descriptor.ADOTgtFName, linkback, Me.me_SAFObject.SAFType)
+                            RetVal = Proxy.ExportLink(CType(Me.me_SAFObject.Field(Descriptor.FieldName), ISAFObject), Descriptor.ADOTgtFName, LinkValue, Me.me_SAFObject.SAFType)
                             If RetVal = ADOProxyErrors.apeNeedRescan Then
                                 Me.me_Rescan = True
                             ElseIf RetVal = ADOProxyErrors.apeUserAbort Then
                                 ExportRecord = ADOProxyErrors.apeUserAbort
                                 Exit Function
                             ElseIf RetVal = ADOProxyErrors.apeNoError Then
-                                If InStr(Convert.ToString(linkback), "guid") > 0 Then
-                                    linkback = Mid(Convert.ToString(linkback), 7, 38)
+                                If InStr(Convert.ToString(LinkValue), "guid") > 0 Then
+                                    LinkValue = Mid(Convert.ToString(LinkValue), 7, 38)
                                 End If
-                                Me.me_ADOSet.Fields(Descriptor.ADOSrcFName).Value = linkback
+                                Me.me_ADOSet.Fields(Descriptor.ADOSrcFName).Value = LinkValue
                                 Me.me_ADOSet.Update()
                             End If
                         ElseIf g_ReverseITExport Then
@@ -555,10 +549,10 @@ Partial Friend Class ADOProxy
         rsetmaster = Nothing
 
         If Me.Master Then
-            Errors = False
-            ' If Errors comes back True, the whole export is aborted.
-            RaiseEvent Advance(Errors)
-            If Errors Then
+            Cancel = False
+            ' If Cancel comes back True, the whole export is aborted.
+            RaiseEvent Advance(Cancel)
+            If Cancel Then
                 ExportRecord = ADOProxyErrors.apeUserAbort
                 Exit Function
             End If

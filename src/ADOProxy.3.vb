@@ -31,7 +31,7 @@ Partial Friend Class ADOProxy
 	                Dim hID As Integer = g_SAFServer.SAFConnect.GetUserOption(0, ReverseField(LastTable), me_SAFType, 0, False)
 	                ' The stored user option gives the ID of the record the document type or
 	                ' series was saved as. 0 is passed as its default.
-	                If Not Me.SetSAFObject((g_SAFServer.InitObject(me_SAFType, "", "ID=" & Convert.ToString(hID), "*", SAFRecordSetType.rsReadOnly))) Then
+	                If Not Me.SetSAFObject(g_SAFServer.InitObject(me_SAFType, "", "ID=" & Convert.ToString(hID), "*", SAFRecordSetType.rsReadOnly)) Then
 	                    GoTo ExportLinkError
 	                End If
 	                ' Jump past SetSAFObject(SAFObject) so the record looked up by the stored ID

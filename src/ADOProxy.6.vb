@@ -10,14 +10,14 @@ Partial Friend Class ADOProxy
     Public Function ImportLink(ByRef mSAFConnect As Mellaria.SAF.SAFTypeLibNET.ISAFConnect, FName As String, FValue As String, ParentName As String, LinkName As String, Optional ByVal DocID As Integer = 0, Optional ByVal Mode As String = "") As Integer
 
         Dim i As Integer
-        Dim oADOSet As Object
+        Dim SavedBookmark As Object
 
-        Dim RetVal As Boolean
+        Dim NoDuplicates As Boolean
         Dim sFilter As String
         Dim SQLStr As String
         Dim ColName As String
 
-        Dim TempIDEXGR As String
+        Dim ReserveCode As String
 
         Dim TempProxy As ADOProxy
 
@@ -27,32 +27,32 @@ Partial Friend Class ADOProxy
         Dim FExist As Boolean
         On Error GoTo ExitFunc
 
-        If ParentName = "GRReport" AndAlso FName = "IDSAFSCRIPT" Then RetVal = True
+        If ParentName = "GRReport" AndAlso FName = "IDSAFSCRIPT" Then NoDuplicates = True
         If FName = "ExportID" Then
             If FValue = "" Then
                 GoTo ExitFunc
             Else
-                SQLStr = ("SELECT R.ID" & vbNewLine & "FROM " & me_SAFType & " R with (nolock) INNER JOIN GDocRel REL with (nolock) ON R.IDDoc=REL.IDPrevDoc" & vbNewLine & "WHERE REL.IDNextDoc=" & Convert.ToString(DocID) & " AND R.ExportID=N'" & Replace(Convert.ToString(FValue), "'", "''") & "'")
-                sFilter = "ID=" & Convert.ToString(FValue)
+                SQLStr = "SELECT R.ID" & vbNewLine & "FROM " & me_SAFType & " R with (nolock) INNER JOIN GDocRel REL with (nolock) ON R.IDDoc=REL.IDPrevDoc" & vbNewLine & "WHERE REL.IDNextDoc=" & Convert.ToString(DocID) & " AND R.ExportID=N'" & Replace(FValue, "'", "''") & "'"
+                sFilter = "ID=" & FValue
                 ColName = "ID"
             End If
         ElseIf ((ParentName = "GDocRel") AndAlso ((FName = "IDPREVDOC") OrElse (FName = "IDNEXTDOC"))) OrElse (LinkName = "IDREF") OrElse (FName = "IDSOURCEDOC") Then
             SQLStr = "SELECT ID FROM GDocument with (nolock) WHERE DocGUID='" & Replace(FValue, "'", "''") & "'"
-            sFilter = "DocGUID='" & Convert.ToString(FValue) & "'"
+            sFilter = "DocGUID='" & FValue & "'"
             ColName = "DocGUID"
 
             'ПРоверяем8Х-я ВидОперации есть в GDocument ?
             If (ParentName = "SDConsignmD" Or ParentName = "PDReceiptD") And me_SAFType Like "?DOrder" Then
                 TempProxy = mdlGlobal.GetADOProxy("GDocument")
-                If TempProxy.Is_ImpMaster("DocGUID='" & Convert.ToString(FValue) & "'") Then
+                If TempProxy.Is_ImpMaster("DocGUID='" & FValue & "'") Then
                     ' The order's own row, found by its GUID, gives the ID that
                     ' g_ImportedDocIDs holds once the order was imported.
                     me_ADOSet.MoveFirst()
                     me_ADOSet.Find(sFilter, , SearchDirectionEnum.adSearchForward)
                     If InStr(1, mdlGlobal.g_ImportedDocIDs, "," & Convert.ToString(GetADOField("ID")) & ",", CompareMethod.Text) = 0 Then
                         TempProxy = mdlGlobal.GetADOProxy(me_SAFType)
-                        If Not TempProxy.ImportRecord("DocGUID='" & Convert.ToString(FValue) & "'", False, False, ParentName, False, False, Mode) Then
-                            mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & me_SAFType & vbTab & " GUID: " & Convert.ToString(FValue) & mdlGlobal.gImpRecError & vbNewLine
+                        If Not TempProxy.ImportRecord("DocGUID='" & FValue & "'", False, False, ParentName, False, False, Mode) Then
+                            mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & me_SAFType & vbTab & " GUID: " & FValue & mdlGlobal.gImpRecError & vbNewLine
                         End If
                     End If
                 End If
@@ -61,26 +61,26 @@ Partial Friend Class ADOProxy
 
         ElseIf ParentName = "GDContractRecord" AndAlso FName = "IDGDContract" Then
             SQLStr = "SELECT ID FROM GDContract with (nolock) WHERE DocGUID='" & Replace(FValue, "'", "''") & "'"
-            sFilter = "DocGUID='" & Convert.ToString(FValue) & "'"
+            sFilter = "DocGUID='" & FValue & "'"
             ColName = "DocGUID"
         ElseIf me_SAFType = "SAFOptionList" AndAlso ParentName = "BRAccInf" Then
             SQLStr = "SELECT ID FROM " & "SAFOptionList" & " with (nolock) WHERE " & LinkName
-            sFilter = "ID='" & Convert.ToString(FValue) & "'"
+            sFilter = "ID='" & FValue & "'"
             ColName = "ID"
         ElseIf me_SAFType = "SAFTree" OrElse me_SAFType = "GRFilter" Then
-            SQLStr = "SELECT ID FROM " & me_SAFType & " with (nolock) WHERE SAFIndex=N'" & Replace(Convert.ToString(FValue), "'", "''") & "'"
-            sFilter = "SAFIndex='" & Replace(Convert.ToString(FValue), "'", "''") & "'"
+            SQLStr = "SELECT ID FROM " & me_SAFType & " with (nolock) WHERE SAFIndex=N'" & Replace(FValue, "'", "''") & "'"
+            sFilter = "SAFIndex='" & Replace(FValue, "'", "''") & "'"
             ColName = "SAFIndex"
         Else
             If g_NewLotRecord AndAlso me_SAFType = "DRStockReserve" And Left(mdlGlobal.gMasterInfo, 10) = "PDReceiptD" Then
-                TempIDEXGR = ""
-                If Not g_DictDRStockReserve.TryGetValue(FValue, TempIDEXGR) Then TempIDEXGR = FValue
-                SQLStr = "SELECT ID FROM " & me_SAFType & " with (nolock) WHERE DXCode=N'" & Replace(TempIDEXGR, "'", "''") & "'"
-                sFilter = "DXCode='" & Replace(Convert.ToString(FValue), "'", "''") & "'"
+                ReserveCode = ""
+                If Not g_DictDRStockReserve.TryGetValue(FValue, ReserveCode) Then ReserveCode = FValue
+                SQLStr = "SELECT ID FROM " & me_SAFType & " with (nolock) WHERE DXCode=N'" & Replace(ReserveCode, "'", "''") & "'"
+                sFilter = "DXCode='" & Replace(FValue, "'", "''") & "'"
                 ColName = "DXCode"
             Else
-                SQLStr = "SELECT ID FROM " & me_SAFType & " with (nolock) WHERE DXCode=N'" & Replace(Convert.ToString(FValue), "'", "''") & "'"
-                sFilter = "DXCode='" & Replace(Convert.ToString(FValue), "'", "''") & "'"
+                SQLStr = "SELECT ID FROM " & me_SAFType & " with (nolock) WHERE DXCode=N'" & Replace(FValue, "'", "''") & "'"
+                sFilter = "DXCode='" & Replace(FValue, "'", "''") & "'"
                 ColName = "DXCode"
             End If
 
@@ -89,7 +89,7 @@ Partial Friend Class ADOProxy
         If Not me_ADOSet Is Nothing Then
             With me_ADOSet
                 If Not .EOF OrElse Not .BOF Then
-                    If (Not .EOF AndAlso Not .BOF) Then oADOSet = .Bookmark
+                    If (Not .EOF AndAlso Not .BOF) Then SavedBookmark = .Bookmark
                     .MoveFirst()
                     .Find(sFilter, , SearchDirectionEnum.adSearchForward)
                     If Not .EOF Then
@@ -109,8 +109,8 @@ Partial Friend Class ADOProxy
                     me_InLink = FName
 
                     If me_SAFType = "SAFOptionList" Then
-                        If Not ImportRecord("ID='" & Convert.ToString(FValue) & "'", False, False, ParentName, False, False, Mode) Then
-                            mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & me_SAFType & vbTab & " ID: " & Convert.ToString(FValue) & mdlGlobal.gImpRecError & vbNewLine
+                        If Not ImportRecord("ID='" & FValue & "'", False, False, ParentName, False, False, Mode) Then
+                            mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & me_SAFType & vbTab & " ID: " & FValue & mdlGlobal.gImpRecError & vbNewLine
                         End If
 
                         GoTo SelNewRec
@@ -120,9 +120,9 @@ Partial Friend Class ADOProxy
                         If Not (LinkName = "IDREF") Then
                             TmpSAFRec = mSAFConnect.Parent.NewObject(me_SAFType)
                             If mdlGlobal.HasField(TmpSAFRec, "Name") Then
-                                mSAFConnect.ExecuteSQL("INSERT INTO " & me_SAFType & "(Code, Name, DXCode, TS)" & vbNewLine & "VALUES (N'" & Replace(Convert.ToString(FValue), "'", "''") & "', N'" & Replace(Convert.ToString(FValue), "'", "''") & "', N'" & Replace(Convert.ToString(FValue), "'", "''") & "'" & vbNewLine & "   , " & SAFServFunctions.SQLDate(System.DateTime.FromOADate(Today.ToOADate + TimeOfDay.ToOADate), True, True) & ")", SQLExecuteEnum.SQL_EXECUTE)
+                                mSAFConnect.ExecuteSQL("INSERT INTO " & me_SAFType & "(Code, Name, DXCode, TS)" & vbNewLine & "VALUES (N'" & Replace(FValue, "'", "''") & "', N'" & Replace(FValue, "'", "''") & "', N'" & Replace(FValue, "'", "''") & "'" & vbNewLine & "   , " & SAFServFunctions.SQLDate(System.DateTime.FromOADate(Today.ToOADate + TimeOfDay.ToOADate), True, True) & ")", SQLExecuteEnum.SQL_EXECUTE)
                             Else
-                                mSAFConnect.ExecuteSQL("INSERT INTO " & me_SAFType & "(Code, DXCode, TS)" & vbNewLine & "VALUES (N'" & Replace(Convert.ToString(FValue), "'", "''") & "', N'" & Replace(Convert.ToString(FValue), "'", "''") & "', " & SAFServFunctions.SQLDate(System.DateTime.FromOADate(Today.ToOADate + TimeOfDay.ToOADate), True, True) & ")", SQLExecuteEnum.SQL_EXECUTE_NORECORDS)
+                                mSAFConnect.ExecuteSQL("INSERT INTO " & me_SAFType & "(Code, DXCode, TS)" & vbNewLine & "VALUES (N'" & Replace(FValue, "'", "''") & "', N'" & Replace(FValue, "'", "''") & "', " & SAFServFunctions.SQLDate(System.DateTime.FromOADate(Today.ToOADate + TimeOfDay.ToOADate), True, True) & ")", SQLExecuteEnum.SQL_EXECUTE_NORECORDS)
                             End If
 
                             TmpSAFRec = Nothing
@@ -132,21 +132,21 @@ Partial Friend Class ADOProxy
 
                     If LinkName = "IDREF" Then
                         TempProxy = mdlGlobal.GetADOProxy("GDocument")
-                        If TempProxy.Is_ImpMaster("DocGUID='" & Convert.ToString(FValue) & "'") Then
+                        If TempProxy.Is_ImpMaster("DocGUID='" & FValue & "'") Then
                             TempProxy = mdlGlobal.GetADOProxy(me_SAFType)
 
-                            If Not TempProxy.ImportRecord("DocGUID='" & Convert.ToString(FValue) & "'", False, False, ParentName, False, False, Mode) Then
-                                mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & me_SAFType & vbTab & " GUID: " & Convert.ToString(FValue) & mdlGlobal.gImpRecError & vbNewLine
+                            If Not TempProxy.ImportRecord("DocGUID='" & FValue & "'", False, False, ParentName, False, False, Mode) Then
+                                mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & me_SAFType & vbTab & " GUID: " & FValue & mdlGlobal.gImpRecError & vbNewLine
                             End If
                         End If
                         TempProxy = Nothing
                     ElseIf me_SAFType = "GRFilter" Then
-                        If Not ImportRecord("SAFIndex='" & Replace(Convert.ToString(FValue), "'", "''") & "'", RetVal, False, ParentName, False, False, "") Then
-                            mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & mdlGlobal.gImpRecError & " [" & me_SAFType & vbTab & " SAFIndex: " & Convert.ToString(FValue) & "]" & vbNewLine
+                        If Not ImportRecord("SAFIndex='" & Replace(FValue, "'", "''") & "'", NoDuplicates, False, ParentName, False, False, "") Then
+                            mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & mdlGlobal.gImpRecError & " [" & me_SAFType & vbTab & " SAFIndex: " & FValue & "]" & vbNewLine
                         End If
                     Else
-                        If Not ImportRecord(SeekField(me_SAFType, "") & "='" & Replace(Convert.ToString(FValue), "'", "''") & "'", RetVal, False, ParentName, False, False, Mode) Then
-                            mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & mdlGlobal.gImpRecError & " [" & me_SAFType & vbTab & " " & SeekField(me_SAFType, "") & ": " & Convert.ToString(FValue) & "]" & vbNewLine
+                        If Not ImportRecord(SeekField(me_SAFType, "") & "='" & Replace(FValue, "'", "''") & "'", NoDuplicates, False, ParentName, False, False, Mode) Then
+                            mdlGlobal.g_ImpMessages = mdlGlobal.g_ImpMessages & mdlGlobal.gImpRecError & " [" & me_SAFType & vbTab & " " & SeekField(me_SAFType, "") & ": " & FValue & "]" & vbNewLine
                         End If
                     End If
 
@@ -195,8 +195,8 @@ SelNewRec:
         End If
 
 ExitFunc:
-        If IsNothing(oADOSet) = False Then
-            me_ADOSet.Bookmark = oADOSet
+        If IsNothing(SavedBookmark) = False Then
+            me_ADOSet.Bookmark = SavedBookmark
         End If
 
         TmpSAFRec = Nothing
@@ -244,9 +244,9 @@ ExitFunc:
             TmpResult = ""
         ElseIf IsDBNull(TmpResult) Then
             Select Case me_ADOSet.Fields(FieldName).Type
-                Case (DataTypeEnum.adBoolean)
+                Case DataTypeEnum.adBoolean
                     TmpResult = False
-                Case (DataTypeEnum.adDate)
+                Case DataTypeEnum.adDate
                     TmpResult = System.DateTime.FromOADate(0)
                 Case DataTypeEnum.adCurrency, DataTypeEnum.adDouble, DataTypeEnum.adInteger
                     If Left(FieldName, 2) = "ID" AndAlso FieldName <> "IDENTITYCODE" Then
