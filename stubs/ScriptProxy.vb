@@ -1,5 +1,5 @@
 ' Stand-in for the host's script library Mellaria.SAF.ScriptProxy, which cannot be had here.
-' Written from the plug-in's callers (frmImpMessages, XMLImport, ADOProxy.5, mdlGlobal): a save-file
+' Written from the plug-in's callers (frmImpMessages, XMLImport, ADOProxy.ImportRecord, mdlGlobal): a save-file
 ' dialog over WinForms' SaveFileDialog, and the script engine proxy, whose engine is not rebuilt.
 Namespace Mellaria.SAF.ScriptProxy
 
